@@ -1,0 +1,34 @@
+using System.Collections.Generic;
+
+namespace AlvaDor.Schema.Client
+{
+    /// <summary>
+    /// Converts objects from using array of T to List of T
+    /// </summary>
+    /// <typeparam name="T">Data type to be converted</typeparam>
+    class ArrayConverter<T>
+    {
+        /// <summary>
+        /// Casts object from array to List
+        /// </summary>
+        /// <param name="ar">array of T</param>
+        /// <returns>List of T</returns>
+        internal List<T> ToGenericList(T[] ar)
+        {
+            //initialize the list to return
+            List<T> newList = new List<T>();
+            //null check
+            if (ar == null) return null;
+            //loop through array memebrs
+            foreach (T s in ar)
+            {
+                //cast to base object and then specific type
+                T enumVal = (T)((object)s);
+                //add object to list
+                newList.Add(enumVal);
+            }
+            //send it back
+            return newList;
+        }
+    }
+}
