@@ -293,7 +293,7 @@ Imports AlvaDor.LandaVia.klCache
 			If (Not IsNothing(files)) Then
 				If files.Length > 0 Then
 					For Each s In files
-						s = Path.GetFileNameWithoutExtension(s)
+						s = System.IO.Path.GetFileNameWithoutExtension(s)
 						newNum = CInt(Trim(s.Substring(s.IndexOf(" "))))
 						If newNum > docNum Then docNum = newNum
 					Next
@@ -311,7 +311,7 @@ Imports AlvaDor.LandaVia.klCache
 			If (Not IsNothing(Dirs)) Then
 				If Dirs.Length > 0 Then
 					For Each s In Dirs
-						s = s.Substring(s.LastIndexOf("\") + 1)
+						s = System.IO.Path.GetFileName(s)
 						' The +1 is applied to each folder, so "Document 2" and "Document 5"
 						' give "Document 6", without padding.
 						newNum = CInt(Trim(s.Substring(s.IndexOf(" ")))) + 1
@@ -336,16 +336,17 @@ Imports AlvaDor.LandaVia.klCache
 
 	Private Sub GetDocuments()
 		mDocs = New Collection
-		' HighSpeed documents are "Document NNNN.ini" files, listed in the order GetFiles
-		' returns them. Flexible documents are subfolders.
+		' HighSpeed documents are "Document NNNN.ini" files, listed in name order. Flexible
+		' documents are subfolders.
 		If mCacheType = CacheStyle.HighSpeed Then
 			Dim files() As String = GetFiles(mFullName, "Document*.ini")
+			Array.Sort(files)
 			Dim s As String
 			Dim tmp As String
 			Dim doc As klDocument
 			If (Not IsNothing(files)) Then
 				For Each s In files
-					tmp = Path.GetFileNameWithoutExtension(s)
+					tmp = System.IO.Path.GetFileNameWithoutExtension(s)
 					doc = New klDocument(tmp, Me, mCacheType)
 					mDocs.Add(doc, doc.Name)
 				Next
@@ -365,7 +366,7 @@ Imports AlvaDor.LandaVia.klCache
 			Dim n As Integer
 			' Build the document collection with directory order
 			For Each batch In dirNames
-				docName = batch.Substring(batch.LastIndexOf("\") + 1)
+				docName = System.IO.Path.GetFileName(batch)
 				key = docName.Substring(docName.IndexOf(" ") + 1).Trim
 				n = CInt(key)
 				Dim doc As New klDocument(docName, Me, CacheStyle.Flexible)

@@ -81,7 +81,7 @@ Imports System.Windows.Forms
 
 	Public Property Batches() As Collection
 		Get
-			' Each read rescans the disk and builds new batch objects, including locked
+			' Each read rescans the disk and builds new batch objects, leaving out locked
 			' batches.
 			mBatches = GetBatches(False, False, False)
 			Return mBatches
@@ -139,7 +139,7 @@ Imports System.Windows.Forms
 	End Sub
 	Public Sub New(ByVal cachePath As String, ByVal cacheType As CacheStyle, ByVal scannerID As String)
 		mCacheStyle = cacheType
-		mPath = cachePath
+		mPath = FixDir(cachePath)
 		If Not Directory.Exists(mPath) Then
 			errMessage = "Cache Path " & mPath & " does not exist"
 			pathFound = False
@@ -200,6 +200,7 @@ Imports System.Windows.Forms
 		Else
 			dirNames = GetDirectories(Me.mPath, "*" & phase)
 		End If
+		Array.Sort(dirNames)
 		Dim batch As klBatch
 		Dim dir, batchName, dirPhase As String
 		Dim tmp As Long = 0
@@ -210,7 +211,7 @@ Imports System.Windows.Forms
 			If count > 0 And tmp = count Then Exit For
 			dirPhase = ""
 			If docType = "*" Then
-				batchName = dir.Substring(dir.LastIndexOf("\") + 1)
+				batchName = System.IO.Path.GetFileName(dir)
 				' "B1.Scan" gives batch "B1" and phase "Scan". Folders without a matching
 				' settings file are skipped.
 				If batchName.IndexOf(".") > 0 Then
@@ -231,7 +232,7 @@ Imports System.Windows.Forms
 					End If
 				End If
 			Else
-				batchName = dir.Substring(dir.LastIndexOf("\") + 1)
+				batchName = System.IO.Path.GetFileName(dir)
 				If batchName.IndexOf(".") > 0 Then
 					batchName = batchName.Substring(0, batchName.LastIndexOf("."))
 					dirPhase = dir.Substring(dir.LastIndexOf(".") + 1)
@@ -279,7 +280,7 @@ Imports System.Windows.Forms
 			End If
 			For Each dir As String In batchDirs
 				If dir.IndexOf(batchName) > -1 Then
-					BatchesDirectory = dir.Substring(dir.LastIndexOf("\") + 1)
+					BatchesDirectory = System.IO.Path.GetFileName(dir)
 					Exit For
 				End If
 			Next

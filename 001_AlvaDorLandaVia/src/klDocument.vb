@@ -139,6 +139,7 @@ Public Class klDocument : Implements IDisposable
             ' Takes the last file in the listing and adds one to the number after its first
             ' underscore. For example, "Doc 3_00007.tif" gives 8.
             Pages = Directory.GetFiles(mFullName, mName & "*" & mExtension)
+            Array.Sort(Pages)
             If Not IsNothing(Pages) Then
 
                 If Pages.Length > 0 Then
@@ -243,7 +244,7 @@ Public Class klDocument : Implements IDisposable
             ' This is reached only when every deletion above succeeded. After any failure the
             ' batch keeps the entry, some files may already be gone, and the error text is
             ' left on the cache.
-            mBatch.Documents.Remove(Me.Name)
+            If mBatch.Documents.Contains(Me.Name) Then mBatch.Documents.Remove(Me.Name)
 
             Return True
 
@@ -277,7 +278,7 @@ Public Class klDocument : Implements IDisposable
 
         If copyMetadata = True Then
 
-            File.Copy(System.IO.Path.Combine(FullName, Name & ".ini"), System.IO.Path.Combine(FullName, newDoc.Name & ".ini"), True)
+            File.Copy(System.IO.Path.Combine(FullName, Name & ".ini"), System.IO.Path.Combine(newDoc.FullName, newDoc.Name & ".ini"), True)
             'also copy the document type
             newDoc.Setting("General", "DocType") = Me.Setting("General", "DocType")
             newDoc.Position = docpos
@@ -393,6 +394,7 @@ Public Class klDocument : Implements IDisposable
 
                 lowest = 1
                 pageList = Directory.GetFiles(mFullName, mName & "*." & mExtension)
+                Array.Sort(pageList)
                 If Not IsNothing(pageList) Then
 
                     For Each PageName In pageList

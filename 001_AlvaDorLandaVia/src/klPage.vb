@@ -169,7 +169,7 @@ Public Class klPage : Implements IDisposable
 
                 End If
 
-                mDoc.Pages.Remove(Name)
+                If mDoc.Pages.Contains(Name) Then mDoc.Pages.Remove(Name)
 
                 Return True
 
@@ -181,7 +181,7 @@ Public Class klPage : Implements IDisposable
 
                 End If
 
-                mDoc.Pages.Remove(mName)
+                If mDoc.Pages.Contains(mName) Then mDoc.Pages.Remove(mName)
 
                 Return True
 
@@ -375,9 +375,9 @@ Public Class klPage : Implements IDisposable
 
             Try
 
-                ' Creates an empty placeholder so later scans count this page number. A
-                ' creation failure is ignored.
-                mstream = System.IO.File.Create(FullName)
+                ' Creates an empty placeholder for a new page so later scans count this page number;
+                ' an existing image is kept. A creation failure is ignored.
+                If Not File.Exists(FullName) Then mstream = System.IO.File.Create(FullName)
 
             Catch Ex As Exception
             Finally

@@ -1,0 +1,20 @@
+' Makes an empty cache folder for one test, with a repository.ini unless asked not to.
+Module TestCache
+
+    Function NewFolder() As String
+        Dim dir As String = Path.Combine(Path.GetTempPath(), "landavia" & Guid.NewGuid().ToString("N"))
+        Directory.CreateDirectory(dir)
+        Return dir
+    End Function
+
+    Function Open(ByVal style As klCache.CacheStyle, Optional ByVal scannerID As String = "S1") As klCache
+        Dim dir As String = NewFolder()
+        File.WriteAllText(Path.Combine(dir, "repository.ini"), "[Repository]" & vbLf)
+        Return New klCache(dir, style, scannerID)
+    End Function
+
+    Function Today() As String
+        Return Now.ToString("yyyyMMdd")
+    End Function
+
+End Module

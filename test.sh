@@ -1,0 +1,34 @@
+#!/usr/bin/env bash
+# Builds the solution and runs every test assembly under Mono, with an Xvfb display for the
+# Windows Forms tests when none is set. Ends with a "N passed, N failed" line.
+set -uo pipefail
+cd "$(dirname "$0")"
+export MONO_IOMAP=all
+
+dotnet build AlvaDor.slnx -nologo -clp:ErrorsOnly || exit 1
+packages=$(dotnet nuget locals global-packages -l | sed 's/^global-packages: //')
+runner="$packages/xunit.runner.console/2.9.3/tools/net48/xunit.console.exe"
+
+cleanup() { for p in "${started[@]:-}"; do [ -n "$p" ] && kill "$p" 2>/dev/null; done; }
+started=()
+trap cleanup EXIT
+if [ -z "${DISPLAY:-}" ]; then
+    Xvfb :97 -screen 0 1024x768x24 >/dev/null 2>&1 &
+    started+=($!)
+    export DISPLAY=:97
+    sleep 1
+fi
+
+passed=0; failed=0
+for dll in 001_AlvaDorLandaVia/tests/bin/Debug/net48/AlvaDorLandaVia.Tests.dll; do
+    log=$(mktemp)
+    (cd "$(dirname "$dll")" && mono "$runner" "$(basename "$dll")" -noshadow) 2>&1 | tee "$log"
+    summary=$(grep -E "Total: [0-9]+" "$log" | tail -1)
+    if [ -z "$summary" ]; then failed=$((failed + 1)); continue; fi
+    total=$(sed -E 's/.*Total: ([0-9]+).*/\1/' <<<"$summary")
+    bad=$(sed -E 's/.*Errors: ([0-9]+), Failed: ([0-9]+).*/\1+\2/' <<<"$summary")
+    skipped=$(sed -E 's/.*Skipped: ([0-9]+).*/\1/' <<<"$summary")
+    failed=$((failed + bad)); passed=$((passed + total - bad - skipped))
+done
+echo "tests: $passed passed, $failed failed"
+[ "$failed" -eq 0 ] && [ "$passed" -gt 0 ]
