@@ -43,6 +43,27 @@ namespace AlvaDor.Schema.Client
             return false;
         }
 
+        /// <summary>
+        /// Library names match without case; an empty content type matches every class of the
+        /// library. Null when nothing is cached.
+        /// </summary>
+        internal override List<DocumentClassBase> GetDocumentClassesByLibraryAndContentType(string libName, string contentType)
+        {
+            List<DocumentClassBase> all = GetDocumentClasses();
+            if (all == null) return null;
+            return all.FindAll(delegate(DocumentClassBase dc)
+            {
+                return dc.LibraryName.Equals(libName, StringComparison.CurrentCultureIgnoreCase)
+                    && (string.IsNullOrEmpty(contentType) || contentType.Equals(dc.ContentType, StringComparison.CurrentCultureIgnoreCase));
+            });
+        }
+
+        internal override DocumentClassBase GetDocumentClassByName(string name)
+        {
+            List<DocumentClassBase> all = GetDocumentClasses();
+            return all == null ? null : all.Find(delegate(DocumentClassBase dc) { return dc.DocumentClassName == name; });
+        }
+
         internal static string GetPathCompliantUrl(string url)
         {
             string path = url.ToLower();

@@ -592,4 +592,765 @@ namespace AlvaDor.Schema.Client {
             }
         }
     }
+    
+    [System.CodeDom.Compiler.GeneratedCodeAttribute("System.Xml", "2.0.50727.3053")]
+    [System.SerializableAttribute()]
+    [System.Diagnostics.DebuggerStepThroughAttribute()]
+    [System.ComponentModel.DesignerCategoryAttribute("code")]
+    [System.Xml.Serialization.XmlTypeAttribute(Namespace="http://index-schema.example/index/2006/12")]
+    public partial class ColumnBase {
+        
+        private int documentClassIdField;
+        
+        private string documentClassNameField;
+        
+        private string nameField;
+        
+        private string descriptionField;
+        
+        private string displayNameField;
+        
+        private string indexLabelField;
+        
+        private string defaultValueField;
+        
+        private string columnDataTypeField;
+        
+        private string displayFormatField;
+        
+        private int decimalPlacesField;
+        
+        private double minimumValueField;
+        
+        private double maximumValueField;
+        
+        private int maximumLengthField;
+        
+        private int numberOfLinesField;
+        
+        private bool fromBaseTypeField;
+        
+        private bool isRequiredField;
+        
+        private string repositoryColumnIdField;
+        
+        private bool isIndexDisabledField;
+        
+        private bool isIndexHiddenField;
+        
+        private bool isModifyDisabledField;
+        
+        private bool isModifyHiddenField;
+        
+        private bool isSearchDisabledField;
+        
+        private bool isSearchHiddenField;
+        
+        private bool isViewHiddenField;
+        
+        private bool allowFillInsField;
+        
+        private string[] choicesField;
+        
+        private string lookupListField;
+        
+        private string lookupColumnField;
+        
+        private string lookupWebIdField;
+        
+        private string inputMaskField;
+        
+        private bool isMaskedField;
+        
+        private ValidationBase validationField;
+        
+        public int DocumentClassId {
+            get {
+                return this.documentClassIdField;
+            }
+            set {
+                this.documentClassIdField = value;
+            }
+        }
+        
+        public string DocumentClassName {
+            get {
+                return this.documentClassNameField;
+            }
+            set {
+                this.documentClassNameField = value;
+            }
+        }
+        
+        public string Name {
+            get {
+                return this.nameField;
+            }
+            set {
+                this.nameField = value;
+            }
+        }
+        
+        public string Description {
+            get {
+                return this.descriptionField;
+            }
+            set {
+                this.descriptionField = value;
+            }
+        }
+        
+        public string DisplayName {
+            get {
+                return this.displayNameField;
+            }
+            set {
+                this.displayNameField = value;
+            }
+        }
+        
+        public string IndexLabel {
+            get {
+                return this.indexLabelField;
+            }
+            set {
+                this.indexLabelField = value;
+            }
+        }
+        
+        public string DefaultValue {
+            get {
+                return this.defaultValueField;
+            }
+            set {
+                this.defaultValueField = value;
+            }
+        }
+        
+        public string ColumnDataType {
+            get {
+                return this.columnDataTypeField;
+            }
+            set {
+                this.columnDataTypeField = value;
+            }
+        }
+        
+        public string DisplayFormat {
+            get {
+                return this.displayFormatField;
+            }
+            set {
+                this.displayFormatField = value;
+            }
+        }
+        
+        public int DecimalPlaces {
+            get {
+                return this.decimalPlacesField;
+            }
+            set {
+                this.decimalPlacesField = value;
+            }
+        }
+        
+        public double MinimumValue {
+            get {
+                return this.minimumValueField;
+            }
+            set {
+                this.minimumValueField = value;
+            }
+        }
+        
+        public double MaximumValue {
+            get {
+                return this.maximumValueField;
+            }
+            set {
+                this.maximumValueField = value;
+            }
+        }
+        
+        public int MaximumLength {
+            get {
+                return this.maximumLengthField;
+            }
+            set {
+                this.maximumLengthField = value;
+            }
+        }
+        
+        public int NumberOfLines {
+            get {
+                return this.numberOfLinesField;
+            }
+            set {
+                this.numberOfLinesField = value;
+            }
+        }
+        
+        public bool FromBaseType {
+            get {
+                return this.fromBaseTypeField;
+            }
+            set {
+                this.fromBaseTypeField = value;
+            }
+        }
+        
+        public bool IsRequired {
+            get {
+                return this.isRequiredField;
+            }
+            set {
+                this.isRequiredField = value;
+            }
+        }
+        
+        public string RepositoryColumnId {
+            get {
+                return this.repositoryColumnIdField;
+            }
+            set {
+                this.repositoryColumnIdField = value;
+            }
+        }
+        
+        public bool IsIndexDisabled {
+            get {
+                return this.isIndexDisabledField;
+            }
+            set {
+                this.isIndexDisabledField = value;
+            }
+        }
+        
+        public bool IsIndexHidden {
+            get {
+                return this.isIndexHiddenField;
+            }
+            set {
+                this.isIndexHiddenField = value;
+            }
+        }
+        
+        public bool IsModifyDisabled {
+            get {
+                return this.isModifyDisabledField;
+            }
+            set {
+                this.isModifyDisabledField = value;
+            }
+        }
+        
+        public bool IsModifyHidden {
+            get {
+                return this.isModifyHiddenField;
+            }
+            set {
+                this.isModifyHiddenField = value;
+            }
+        }
+        
+        public bool IsSearchDisabled {
+            get {
+                return this.isSearchDisabledField;
+            }
+            set {
+                this.isSearchDisabledField = value;
+            }
+        }
+        
+        public bool IsSearchHidden {
+            get {
+                return this.isSearchHiddenField;
+            }
+            set {
+                this.isSearchHiddenField = value;
+            }
+        }
+        
+        public bool IsViewHidden {
+            get {
+                return this.isViewHiddenField;
+            }
+            set {
+                this.isViewHiddenField = value;
+            }
+        }
+        
+        public bool AllowFillIns {
+            get {
+                return this.allowFillInsField;
+            }
+            set {
+                this.allowFillInsField = value;
+            }
+        }
+        
+        public string[] Choices {
+            get {
+                return this.choicesField;
+            }
+            set {
+                this.choicesField = value;
+            }
+        }
+        
+        public string LookupList {
+            get {
+                return this.lookupListField;
+            }
+            set {
+                this.lookupListField = value;
+            }
+        }
+        
+        public string LookupColumn {
+            get {
+                return this.lookupColumnField;
+            }
+            set {
+                this.lookupColumnField = value;
+            }
+        }
+        
+        public string LookupWebId {
+            get {
+                return this.lookupWebIdField;
+            }
+            set {
+                this.lookupWebIdField = value;
+            }
+        }
+        
+        public string InputMask {
+            get {
+                return this.inputMaskField;
+            }
+            set {
+                this.inputMaskField = value;
+            }
+        }
+        
+        public bool IsMasked {
+            get {
+                return this.isMaskedField;
+            }
+            set {
+                this.isMaskedField = value;
+            }
+        }
+        
+        public ValidationBase Validation {
+            get {
+                return this.validationField;
+            }
+            set {
+                this.validationField = value;
+            }
+        }
+    }
+    
+    [System.CodeDom.Compiler.GeneratedCodeAttribute("System.Xml", "2.0.50727.3053")]
+    [System.SerializableAttribute()]
+    [System.Diagnostics.DebuggerStepThroughAttribute()]
+    [System.ComponentModel.DesignerCategoryAttribute("code")]
+    [System.Xml.Serialization.XmlTypeAttribute(Namespace="http://index-schema.example/index/2006/12")]
+    public partial class ValidationBase {
+        
+        private global::AlvaDor.Schema.Client.Validation.DataSource sourceField;
+        
+        private string tableNameField;
+        
+        private string columnNameField;
+        
+        private DBDataType dataTypeField;
+        
+        public global::AlvaDor.Schema.Client.Validation.DataSource Source {
+            get {
+                return this.sourceField;
+            }
+            set {
+                this.sourceField = value;
+            }
+        }
+        
+        public string TableName {
+            get {
+                return this.tableNameField;
+            }
+            set {
+                this.tableNameField = value;
+            }
+        }
+        
+        public string ColumnName {
+            get {
+                return this.columnNameField;
+            }
+            set {
+                this.columnNameField = value;
+            }
+        }
+        
+        public DBDataType DataType {
+            get {
+                return this.dataTypeField;
+            }
+            set {
+                this.dataTypeField = value;
+            }
+        }
+    }
+    
+    [System.CodeDom.Compiler.GeneratedCodeAttribute("System.Xml", "2.0.50727.3053")]
+    [System.SerializableAttribute()]
+    [System.Diagnostics.DebuggerStepThroughAttribute()]
+    [System.ComponentModel.DesignerCategoryAttribute("code")]
+    [System.Xml.Serialization.XmlTypeAttribute(Namespace="http://index-schema.example/index/2006/12")]
+    public partial class AlternateRequirement {
+        
+    }
+    
+    [System.CodeDom.Compiler.GeneratedCodeAttribute("System.Xml", "2.0.50727.3053")]
+    [System.SerializableAttribute()]
+    [System.Diagnostics.DebuggerStepThroughAttribute()]
+    [System.ComponentModel.DesignerCategoryAttribute("code")]
+    [System.Xml.Serialization.XmlTypeAttribute(Namespace="http://index-schema.example/index/2006/12")]
+    public partial class AutoIndexSet {
+        
+        private AutoIndexColumn keyColumnField;
+        
+        private AutoIndexColumn[] autoColumnsField;
+        
+        public AutoIndexColumn KeyColumn {
+            get {
+                return this.keyColumnField;
+            }
+            set {
+                this.keyColumnField = value;
+            }
+        }
+        
+        public AutoIndexColumn[] AutoColumns {
+            get {
+                return this.autoColumnsField;
+            }
+            set {
+                this.autoColumnsField = value;
+            }
+        }
+    }
+    
+    [System.CodeDom.Compiler.GeneratedCodeAttribute("System.Xml", "2.0.50727.3053")]
+    [System.SerializableAttribute()]
+    [System.Diagnostics.DebuggerStepThroughAttribute()]
+    [System.ComponentModel.DesignerCategoryAttribute("code")]
+    [System.Xml.Serialization.XmlTypeAttribute(Namespace="http://index-schema.example/index/2006/12")]
+    public partial class AutoIndexColumn {
+        
+        private global::AlvaDor.Schema.Client.Validation.DataSource sourceField;
+        
+        private string databaseTableNameField;
+        
+        private string databaseColumnNameField;
+        
+        private DBDataType dataTypeField;
+        
+        public global::AlvaDor.Schema.Client.Validation.DataSource Source {
+            get {
+                return this.sourceField;
+            }
+            set {
+                this.sourceField = value;
+            }
+        }
+        
+        public string DatabaseTableName {
+            get {
+                return this.databaseTableNameField;
+            }
+            set {
+                this.databaseTableNameField = value;
+            }
+        }
+        
+        public string DatabaseColumnName {
+            get {
+                return this.databaseColumnNameField;
+            }
+            set {
+                this.databaseColumnNameField = value;
+            }
+        }
+        
+        public DBDataType DataType {
+            get {
+                return this.dataTypeField;
+            }
+            set {
+                this.dataTypeField = value;
+            }
+        }
+    }
+    
+    [System.CodeDom.Compiler.GeneratedCodeAttribute("System.Xml", "2.0.50727.3053")]
+    [System.SerializableAttribute()]
+    [System.Xml.Serialization.XmlTypeAttribute(Namespace="http://index-schema.example/index/2006/12")]
+    public enum DBDataType {
+        
+        Unknown,
+        
+        Numeric,
+        
+        DateTime
+    }
+    
+    [System.CodeDom.Compiler.GeneratedCodeAttribute("System.Xml", "2.0.50727.3053")]
+    [System.SerializableAttribute()]
+    [System.Xml.Serialization.XmlTypeAttribute(Namespace="http://index-schema.example/index/2006/12")]
+    public enum DataAccessType {
+        
+        Unknown,
+        
+        Odbc,
+        
+        OleDb,
+        
+        SqlServer,
+        
+        Oracle
+    }
+    
+    [System.CodeDom.Compiler.GeneratedCodeAttribute("System.Web.Services", "2.0.50727.3053")]
+    public delegate void IsAvailableCompletedEventHandler(object sender, IsAvailableCompletedEventArgs e);
+    
+    [System.CodeDom.Compiler.GeneratedCodeAttribute("System.Web.Services", "2.0.50727.3053")]
+    [System.Diagnostics.DebuggerStepThroughAttribute()]
+    [System.ComponentModel.DesignerCategoryAttribute("code")]
+    public partial class IsAvailableCompletedEventArgs : System.ComponentModel.AsyncCompletedEventArgs {
+        
+        private object[] results;
+        
+        internal IsAvailableCompletedEventArgs(object[] results, System.Exception exception, bool cancelled, object userState) : 
+                base(exception, cancelled, userState) {
+            this.results = results;
+        }
+        
+        public bool Result {
+            get {
+                this.RaiseExceptionIfNecessary();
+                return ((bool)(this.results[0]));
+            }
+        }
+    }
+    
+    [System.CodeDom.Compiler.GeneratedCodeAttribute("System.Web.Services", "2.0.50727.3053")]
+    public delegate void GetDefaultViewCompletedEventHandler(object sender, GetDefaultViewCompletedEventArgs e);
+    
+    [System.CodeDom.Compiler.GeneratedCodeAttribute("System.Web.Services", "2.0.50727.3053")]
+    [System.Diagnostics.DebuggerStepThroughAttribute()]
+    [System.ComponentModel.DesignerCategoryAttribute("code")]
+    public partial class GetDefaultViewCompletedEventArgs : System.ComponentModel.AsyncCompletedEventArgs {
+        
+        private object[] results;
+        
+        internal GetDefaultViewCompletedEventArgs(object[] results, System.Exception exception, bool cancelled, object userState) : 
+                base(exception, cancelled, userState) {
+            this.results = results;
+        }
+        
+        public int Result {
+            get {
+                this.RaiseExceptionIfNecessary();
+                return ((int)(this.results[0]));
+            }
+        }
+    }
+    
+    [System.CodeDom.Compiler.GeneratedCodeAttribute("System.Web.Services", "2.0.50727.3053")]
+    public delegate void GetDocumentClassCompletedEventHandler(object sender, GetDocumentClassCompletedEventArgs e);
+    
+    [System.CodeDom.Compiler.GeneratedCodeAttribute("System.Web.Services", "2.0.50727.3053")]
+    [System.Diagnostics.DebuggerStepThroughAttribute()]
+    [System.ComponentModel.DesignerCategoryAttribute("code")]
+    public partial class GetDocumentClassCompletedEventArgs : System.ComponentModel.AsyncCompletedEventArgs {
+        
+        private object[] results;
+        
+        internal GetDocumentClassCompletedEventArgs(object[] results, System.Exception exception, bool cancelled, object userState) : 
+                base(exception, cancelled, userState) {
+            this.results = results;
+        }
+        
+        public DocumentClassBase Result {
+            get {
+                this.RaiseExceptionIfNecessary();
+                return ((DocumentClassBase)(this.results[0]));
+            }
+        }
+    }
+    
+    [System.CodeDom.Compiler.GeneratedCodeAttribute("System.Web.Services", "2.0.50727.3053")]
+    public delegate void GetAllDocumentClassesCompletedEventHandler(object sender, GetAllDocumentClassesCompletedEventArgs e);
+    
+    [System.CodeDom.Compiler.GeneratedCodeAttribute("System.Web.Services", "2.0.50727.3053")]
+    [System.Diagnostics.DebuggerStepThroughAttribute()]
+    [System.ComponentModel.DesignerCategoryAttribute("code")]
+    public partial class GetAllDocumentClassesCompletedEventArgs : System.ComponentModel.AsyncCompletedEventArgs {
+        
+        private object[] results;
+        
+        internal GetAllDocumentClassesCompletedEventArgs(object[] results, System.Exception exception, bool cancelled, object userState) : 
+                base(exception, cancelled, userState) {
+            this.results = results;
+        }
+        
+        public DocumentClassBase[] Result {
+            get {
+                this.RaiseExceptionIfNecessary();
+                return ((DocumentClassBase[])(this.results[0]));
+            }
+        }
+    }
+    
+    [System.CodeDom.Compiler.GeneratedCodeAttribute("System.Web.Services", "2.0.50727.3053")]
+    public delegate void GetDocumentClassesForSiteCompletedEventHandler(object sender, GetDocumentClassesForSiteCompletedEventArgs e);
+    
+    [System.CodeDom.Compiler.GeneratedCodeAttribute("System.Web.Services", "2.0.50727.3053")]
+    [System.Diagnostics.DebuggerStepThroughAttribute()]
+    [System.ComponentModel.DesignerCategoryAttribute("code")]
+    public partial class GetDocumentClassesForSiteCompletedEventArgs : System.ComponentModel.AsyncCompletedEventArgs {
+        
+        private object[] results;
+        
+        internal GetDocumentClassesForSiteCompletedEventArgs(object[] results, System.Exception exception, bool cancelled, object userState) : 
+                base(exception, cancelled, userState) {
+            this.results = results;
+        }
+        
+        public DocumentClassBase[] Result {
+            get {
+                this.RaiseExceptionIfNecessary();
+                return ((DocumentClassBase[])(this.results[0]));
+            }
+        }
+    }
+    
+    [System.CodeDom.Compiler.GeneratedCodeAttribute("System.Web.Services", "2.0.50727.3053")]
+    public delegate void GetDocumentClassesForLibraryCompletedEventHandler(object sender, GetDocumentClassesForLibraryCompletedEventArgs e);
+    
+    [System.CodeDom.Compiler.GeneratedCodeAttribute("System.Web.Services", "2.0.50727.3053")]
+    [System.Diagnostics.DebuggerStepThroughAttribute()]
+    [System.ComponentModel.DesignerCategoryAttribute("code")]
+    public partial class GetDocumentClassesForLibraryCompletedEventArgs : System.ComponentModel.AsyncCompletedEventArgs {
+        
+        private object[] results;
+        
+        internal GetDocumentClassesForLibraryCompletedEventArgs(object[] results, System.Exception exception, bool cancelled, object userState) : 
+                base(exception, cancelled, userState) {
+            this.results = results;
+        }
+        
+        public DocumentClassBase[] Result {
+            get {
+                this.RaiseExceptionIfNecessary();
+                return ((DocumentClassBase[])(this.results[0]));
+            }
+        }
+    }
+    
+    [System.CodeDom.Compiler.GeneratedCodeAttribute("System.Web.Services", "2.0.50727.3053")]
+    public delegate void GetDocumentClassesForContentTypeCompletedEventHandler(object sender, GetDocumentClassesForContentTypeCompletedEventArgs e);
+    
+    [System.CodeDom.Compiler.GeneratedCodeAttribute("System.Web.Services", "2.0.50727.3053")]
+    [System.Diagnostics.DebuggerStepThroughAttribute()]
+    [System.ComponentModel.DesignerCategoryAttribute("code")]
+    public partial class GetDocumentClassesForContentTypeCompletedEventArgs : System.ComponentModel.AsyncCompletedEventArgs {
+        
+        private object[] results;
+        
+        internal GetDocumentClassesForContentTypeCompletedEventArgs(object[] results, System.Exception exception, bool cancelled, object userState) : 
+                base(exception, cancelled, userState) {
+            this.results = results;
+        }
+        
+        public DocumentClassBase[] Result {
+            get {
+                this.RaiseExceptionIfNecessary();
+                return ((DocumentClassBase[])(this.results[0]));
+            }
+        }
+    }
+    
+    [System.CodeDom.Compiler.GeneratedCodeAttribute("System.Web.Services", "2.0.50727.3053")]
+    public delegate void RefreshDocumentClassCompletedEventHandler(object sender, RefreshDocumentClassCompletedEventArgs e);
+    
+    [System.CodeDom.Compiler.GeneratedCodeAttribute("System.Web.Services", "2.0.50727.3053")]
+    [System.Diagnostics.DebuggerStepThroughAttribute()]
+    [System.ComponentModel.DesignerCategoryAttribute("code")]
+    public partial class RefreshDocumentClassCompletedEventArgs : System.ComponentModel.AsyncCompletedEventArgs {
+        
+        private object[] results;
+        
+        internal RefreshDocumentClassCompletedEventArgs(object[] results, System.Exception exception, bool cancelled, object userState) : 
+                base(exception, cancelled, userState) {
+            this.results = results;
+        }
+        
+        public DocumentClassBase Result {
+            get {
+                this.RaiseExceptionIfNecessary();
+                return ((DocumentClassBase)(this.results[0]));
+            }
+        }
+    }
+    
+    [System.CodeDom.Compiler.GeneratedCodeAttribute("System.Web.Services", "2.0.50727.3053")]
+    public delegate void RefreshDocumentClassesForSiteCompletedEventHandler(object sender, RefreshDocumentClassesForSiteCompletedEventArgs e);
+    
+    [System.CodeDom.Compiler.GeneratedCodeAttribute("System.Web.Services", "2.0.50727.3053")]
+    [System.Diagnostics.DebuggerStepThroughAttribute()]
+    [System.ComponentModel.DesignerCategoryAttribute("code")]
+    public partial class RefreshDocumentClassesForSiteCompletedEventArgs : System.ComponentModel.AsyncCompletedEventArgs {
+        
+        private object[] results;
+        
+        internal RefreshDocumentClassesForSiteCompletedEventArgs(object[] results, System.Exception exception, bool cancelled, object userState) : 
+                base(exception, cancelled, userState) {
+            this.results = results;
+        }
+        
+        public DocumentClassBase[] Result {
+            get {
+                this.RaiseExceptionIfNecessary();
+                return ((DocumentClassBase[])(this.results[0]));
+            }
+        }
+    }
+    
+    [System.CodeDom.Compiler.GeneratedCodeAttribute("System.Web.Services", "2.0.50727.3053")]
+    public delegate void RefreshAllDocumentClassesCompletedEventHandler(object sender, RefreshAllDocumentClassesCompletedEventArgs e);
+    
+    [System.CodeDom.Compiler.GeneratedCodeAttribute("System.Web.Services", "2.0.50727.3053")]
+    [System.Diagnostics.DebuggerStepThroughAttribute()]
+    [System.ComponentModel.DesignerCategoryAttribute("code")]
+    public partial class RefreshAllDocumentClassesCompletedEventArgs : System.ComponentModel.AsyncCompletedEventArgs {
+        
+        private object[] results;
+        
+        internal RefreshAllDocumentClassesCompletedEventArgs(object[] results, System.Exception exception, bool cancelled, object userState) : 
+                base(exception, cancelled, userState) {
+            this.results = results;
+        }
+        
+        public DocumentClassBase[] Result {
+            get {
+                this.RaiseExceptionIfNecessary();
+                return ((DocumentClassBase[])(this.results[0]));
+            }
+        }
+    }
 }
