@@ -19,8 +19,16 @@ if [ -z "${DISPLAY:-}" ]; then
     sleep 1
 fi
 
+# The stand-in server of the site services, for the schema client's tests.
+port=${SCHEMA_SERVER_PORT:-8731}
+export SCHEMA_SERVER_URL="http://127.0.0.1:$port"
+(cd stubs/SchemaServer/bin/Debug/net48 && exec mono SchemaServer.exe "$port") &
+started+=($!)
+for i in $(seq 50); do curl -s -o /dev/null "$SCHEMA_SERVER_URL/" && break; sleep 0.2; done
+
 passed=0; failed=0
-for dll in 001_AlvaDorLandaVia/tests/bin/Debug/net48/AlvaDorLandaVia.Tests.dll; do
+for dll in 001_AlvaDorLandaVia/tests/bin/Debug/net48/AlvaDorLandaVia.Tests.dll \
+           002_AlvaDorSchemaClient/tests/bin/Debug/net48/AlvaDorSchemaClient.Tests.dll; do
     log=$(mktemp)
     (cd "$(dirname "$dll")" && mono "$runner" "$(basename "$dll")" -noshadow) 2>&1 | tee "$log"
     summary=$(grep -E "Total: [0-9]+" "$log" | tail -1)

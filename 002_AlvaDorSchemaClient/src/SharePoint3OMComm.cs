@@ -324,7 +324,7 @@ namespace AlvaDor.Schema.Client
 
                 //The above types house the attribute displayFormat, but do not parent it. 
                 //Check them all to get a good value.
-                if (col.DisplayFormat == string.Empty)
+                if (string.IsNullOrEmpty(col.DisplayFormat))
                 {
                     SPFieldChoice fieldC = field as SPFieldChoice;
                     col.DisplayFormat = fieldC != null ? fieldC.EditFormat.ToString() : string.Empty;

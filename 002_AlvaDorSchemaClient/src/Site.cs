@@ -804,9 +804,9 @@ namespace AlvaDor.Schema.Client
 			{
 				EncryptionType type = EncryptionType.Unknown;
 				string connString = Encryption.DecryptKey(ais.KeyColumn.Source.ConnectionString, out type);
+				string sqlString = GenerateAutoIndexSql(ais, queryValue, connString);
 				//Remove garbage chars from end
 				connString = FixConnectionString(connString);
-				string sqlString = GenerateAutoIndexSql(ais, queryValue, connString);
 
 				return RunGenericQuery(connString, sqlString, ais.KeyColumn.Source.SourceType);
 			}
@@ -823,9 +823,9 @@ namespace AlvaDor.Schema.Client
 			{
 				EncryptionType type = EncryptionType.Unknown;
 				string connString = Encryption.DecryptKey(val.Source.ConnectionString, out type);
+				string sqlString = GenerateValidationSql(val, connString);
 				//Remove garbage chars from end
 				connString = FixConnectionString(connString);
-				string sqlString = GenerateValidationSql(val, connString);
 
 				return RunGenericQuery(connString, sqlString, val.Source.SourceType);
 			}
@@ -841,9 +841,9 @@ namespace AlvaDor.Schema.Client
 			{
 				EncryptionType type = EncryptionType.Unknown;
 				string connString = Encryption.DecryptKey(val.Source.ConnectionString, out type);
+				string sqlString = GenerateWhereSql(val, value, connString);
 				//Remove garbage chars from end
 				connString = FixConnectionString(connString);
-				string sqlString = GenerateWhereSql(val, value, connString);
 
 				return RunGenericQuery(connString, sqlString, val.Source.SourceType);
 			}
