@@ -28,7 +28,8 @@ for i in $(seq 50); do curl -s -o /dev/null "$SCHEMA_SERVER_URL/" && break; slee
 
 passed=0; failed=0
 for dll in 001_AlvaDorLandaVia/tests/bin/Debug/net48/AlvaDorLandaVia.Tests.dll \
-           002_AlvaDorSchemaClient/tests/bin/Debug/net48/AlvaDorSchemaClient.Tests.dll; do
+           002_AlvaDorSchemaClient/tests/bin/Debug/net48/AlvaDorSchemaClient.Tests.dll \
+           003_AlvaDorSchemaWinControls/tests/bin/Debug/net48/AlvaDorSchemaWinControls.Tests.dll; do
     log=$(mktemp)
     (cd "$(dirname "$dll")" && mono "$runner" "$(basename "$dll")" -noshadow) 2>&1 | tee "$log"
     summary=$(grep -E "Total: [0-9]+" "$log" | tail -1)

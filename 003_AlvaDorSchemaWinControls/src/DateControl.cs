@@ -178,9 +178,9 @@ namespace AlvaDor.Schema.WinControls
         protected override void Dispose(bool disposing)
         {
             // The IsDisposed checks let Dispose run more than once without disposing the child
-            // controls again.
-            if (_dtp != null && !_dtp.IsDisposed) _dtp.Dispose();
-            if (_chkboxNull != null && !_chkboxNull.IsDisposed) _chkboxNull.Dispose();
+            // controls again. The finalizer leaves them alone.
+            if (disposing && _dtp != null && !_dtp.IsDisposed) _dtp.Dispose();
+            if (disposing && _chkboxNull != null && !_chkboxNull.IsDisposed) _chkboxNull.Dispose();
             base.Dispose(disposing);
         }
 

@@ -232,9 +232,9 @@ namespace AlvaDor.Schema.WinControls
 
         protected override void Dispose(bool disposing)
         {
-            if (_tboxFillin != null && !_tboxFillin.IsDisposed)
+            if (disposing && _tboxFillin != null && !_tboxFillin.IsDisposed)
                 _tboxFillin.Dispose();
-            if (_chkFillin != null && !_chkFillin.IsDisposed)
+            if (disposing && _chkFillin != null && !_chkFillin.IsDisposed)
                 _chkFillin.Dispose();
 
             base.Dispose(disposing);
