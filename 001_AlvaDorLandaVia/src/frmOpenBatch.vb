@@ -1,5 +1,3 @@
-Imports System.Windows.Forms
-
 ''' <summary>
 ''' The Open Batch dialog: lists the batches handed to BuildBatchList and lets the user pick one,
 ''' or several when MultiSelect is True. After OK, Batches holds the picked batches; after Cancel
@@ -11,7 +9,6 @@ Friend Class frmOpenBatch
 #Region "Member Data"
 	Private mBatches As Collection = New Collection()
 	Private mListed As Collection = New Collection()
-	Private mMultiSelect As Boolean = False
 	Private WithEvents lstBatches As ListBox
 	Private WithEvents btnOK As Button
 	Private WithEvents btnCancel As Button
@@ -20,10 +17,9 @@ Friend Class frmOpenBatch
 #Region "Public Properties"
 	Public Property MultiSelect() As Boolean
 		Get
-			Return mMultiSelect
+			Return lstBatches.SelectionMode <> SelectionMode.One
 		End Get
 		Set(ByVal Value As Boolean)
-			mMultiSelect = Value
 			If Value Then
 				lstBatches.SelectionMode = SelectionMode.MultiExtended
 			Else

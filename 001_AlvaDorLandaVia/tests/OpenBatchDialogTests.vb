@@ -1,5 +1,3 @@
-Imports System.Windows.Forms
-
 ' Drives the Open Batch dialog as a user would: a timer in the dialog's own message loop picks
 ' rows and presses a button.
 Public Class OpenBatchDialogTests
