@@ -13,9 +13,11 @@ cleanup() { for p in "${started[@]:-}"; do [ -n "$p" ] && kill "$p" 2>/dev/null;
 started=()
 trap cleanup EXIT
 if [ -z "${DISPLAY:-}" ]; then
-    Xvfb :97 -screen 0 1024x768x24 >/dev/null 2>&1 &
+    display=97
+    while [ -e "/tmp/.X$display-lock" ]; do display=$((display + 1)); done
+    Xvfb ":$display" -screen 0 1024x768x24 >/dev/null 2>&1 &
     started+=($!)
-    export DISPLAY=:97
+    export DISPLAY=":$display"
     sleep 1
 fi
 
