@@ -51,7 +51,7 @@ namespace SchemaServer
                 }
                 catch (Exception ex)
                 {
-                    Write(ctx.Response, 500, Envelope("<soap:Fault><faultcode>soap:Server</faultcode><faultstring>" + SecurityElementEscape(ex.Message) + "</faultstring></soap:Fault>"));
+                    Write(ctx.Response, 500, Envelope("<soap:Fault><faultcode>soap:Server</faultcode><faultstring>" + System.Security.SecurityElement.Escape(ex.Message) + "</faultstring></soap:Fault>"));
                 }
             }
         }
@@ -302,11 +302,6 @@ namespace SchemaServer
         private static string Envelope(string body)
         {
             return "<?xml version=\"1.0\" encoding=\"utf-8\"?><soap:Envelope xmlns:soap=\"" + SoapNs + "\"><soap:Body>" + body + "</soap:Body></soap:Envelope>";
-        }
-
-        private static string SecurityElementEscape(string text)
-        {
-            return System.Security.SecurityElement.Escape(text);
         }
 
         private static void Write(HttpListenerResponse response, int status, string text)
