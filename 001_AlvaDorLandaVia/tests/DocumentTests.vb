@@ -1,13 +1,5 @@
 Public Class DocumentTests
 
-    Private Function Names(ByVal items As Collection) As String
-        Dim list As New List(Of String)
-        For Each item As Object In items
-            list.Add(item.Name)
-        Next
-        Return String.Join(",", list)
-    End Function
-
     <Fact> Sub HighSpeedDocumentsAreIniFilesNumberedFromTheHighest()
         Dim batch As klBatch = TestCache.Open(klCache.CacheStyle.HighSpeed).CreateBatch(False, "B1")
         For i As Integer = 1 To 3

@@ -1,13 +1,5 @@
 Public Class PageTests
 
-    Private Function Names(ByVal pages As Collection) As String
-        Dim list As New List(Of String)
-        For Each page As klPage In pages
-            list.Add(page.Name)
-        Next
-        Return String.Join(",", list)
-    End Function
-
     Private Function FlexibleDoc(ByVal count As Integer) As klDocument
         Dim doc As klDocument = TestCache.Open(klCache.CacheStyle.Flexible).CreateBatch(False, "B1").CreateDocument()
         For i As Integer = 1 To count

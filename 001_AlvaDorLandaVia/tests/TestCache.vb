@@ -13,6 +13,15 @@ Module TestCache
         Return New klCache(dir, style, scannerID)
     End Function
 
+    ' The names of the documents or pages of a listing, in its order.
+    Function Names(ByVal items As Collection) As String
+        Dim list As New List(Of String)
+        For Each item As Object In items
+            list.Add(item.Name)
+        Next
+        Return String.Join(",", list)
+    End Function
+
     Function Today() As String
         Return Now.ToString("yyyyMMdd")
     End Function
