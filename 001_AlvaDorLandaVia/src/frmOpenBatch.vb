@@ -15,10 +15,7 @@ Friend Class frmOpenBatch
 #End Region
 
 #Region "Public Properties"
-	Public Property MultiSelect() As Boolean
-		Get
-			Return lstBatches.SelectionMode <> SelectionMode.One
-		End Get
+	Public WriteOnly Property MultiSelect() As Boolean
 		Set(ByVal Value As Boolean)
 			If Value Then
 				lstBatches.SelectionMode = SelectionMode.MultiExtended

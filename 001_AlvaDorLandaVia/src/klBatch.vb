@@ -68,10 +68,10 @@ Imports AlvaDor.LandaVia.klCache
 			End If
 			Try
 				' The trailing backslash added above is what this cuts off. Everything after
-				' the last dot is then dropped as the old phase. For example,
-				' "C:\Cache\B1.Scan\" becomes "C:\Cache\B1.Index\".
+				' the last dot of the batch folder's own name is then dropped as the old phase.
+				' For example, "C:\Cache\B1.Scan\" becomes "C:\Cache\B1.Index\".
 				strPhase = mFullName.Substring(0, mFullName.LastIndexOf("\"))
-				If strPhase.LastIndexOf(".") > 0 Then
+				If strPhase.LastIndexOf(".") > strPhase.LastIndexOf("\") Then
 					strPhase = strPhase.Substring(0, strPhase.LastIndexOf("."))
 				End If
 				strPhase &= "." & Value & "\"

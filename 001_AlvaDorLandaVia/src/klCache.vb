@@ -278,6 +278,7 @@ Imports System.Windows.Forms
 			Else
 				batchDirs = GetDirectories(mPath, "*" & batchName & "." & phase & "*")
 			End If
+			Array.Sort(batchDirs)
 			For Each dir As String In batchDirs
 				If dir.IndexOf(batchName) > -1 Then
 					BatchesDirectory = System.IO.Path.GetFileName(dir)

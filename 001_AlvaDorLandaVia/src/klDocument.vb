@@ -439,6 +439,7 @@ Public Class klDocument : Implements IDisposable
         Else
 
             pageList = Directory.GetFiles(mFullName, "Page*." + mExtension)
+            Array.Sort(pageList)
 
             If Not IsNothing(pageList) Then
 

@@ -206,8 +206,8 @@ Public Class klPage : Implements IDisposable
 
         File.Copy(Me.FullName, newPage.FullName, True)
 
-        If copyMetadata Then
-            'copy the ini file too
+        If copyMetadata And mCacheType = klCache.CacheStyle.Flexible Then
+            'copy the ini file too; a HighSpeed page has none, its document's ini holds its data
 
             File.Copy(Me.FullName.Substring(0, Me.FullName.LastIndexOf(".") + 1) & "ini", newPage.FullName.Substring(0, newPage.FullName.LastIndexOf(".") + 1) & "ini", True)
             ' This runs only with metadata, because the copied ini would otherwise carry the

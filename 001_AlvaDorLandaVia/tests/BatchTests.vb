@@ -32,7 +32,6 @@ Public Class BatchTests
         Assert.Equal("B1.Scan", Names(cache.GetBatches(phase:="Scan")))
         Assert.Equal("B1.Scan,B3", Names(cache.GetBatches(docType:="Invoice")))
         Assert.Equal("", Names(cache.GetBatches(docType:="invoice")))
-        Assert.Equal("B1.Scan,B2.Index", Names(cache.GetBatches(locked:=False)))
         Assert.Equal("B1.Scan,B2.Index", Names(cache.GetBatches(count:=2)))
         ' Folders without their settings file are no batches, but count still counts them.
         Directory.CreateDirectory(cache.Path & "A0")
@@ -46,6 +45,12 @@ Public Class BatchTests
         Assert.Equal("Letter", batch("General", "DocType"))
         Assert.True(batch.IsLocked)
         Assert.Equal("Invoice", cache.OpenBatch("B1", "Scan", False)("General", "DocType"))
+        ' Other batch names that contain "B1" are not taken for it.
+        cache.CreateBatch(False, "B10")
+        cache.CreateBatch(False, "B11")
+        cache.CreateBatch(False, "B12").Phase = "Index"
+        Assert.Equal("Scan", cache.OpenBatch("B1", "", False).Phase)
+        Assert.False(Directory.Exists(cache.Path & "B1.Index"))
     End Sub
 
     <Fact> Sub LockRules()

@@ -73,6 +73,14 @@ Public Class DocumentTests
         Assert.Equal("3", full("General", "Position"))
         Assert.Equal("side2", full.Pages("Page 2")("General", "Side"))
         Assert.Equal(3, batch.Documents.Count)
+        ' A HighSpeed page has no ini of its own: its index data is the document's.
+        Dim fast As klDocument = TestCache.Open(klCache.CacheStyle.HighSpeed).CreateBatch(False, "B1").CreateDocument()
+        fast("Index", "Customer") = "ACME"
+        File.WriteAllText(fast.CreatePage().FullName, "image1")
+        File.WriteAllText(fast.CreatePage().FullName, "image2")
+        Dim copy As klDocument = fast.Clone(True)
+        Assert.Equal("ACME", copy("Index", "Customer"))
+        Assert.Equal("image2", File.ReadAllText(copy.Pages("Document 0002_00002").FullName))
     End Sub
 
 End Class

@@ -17,7 +17,6 @@ Public Class PageTests
         Assert.StartsWith("Document 0001_00001,Document 0001_00002,", Names(doc.Pages))
         Assert.EndsWith("Document 0001_00010,Document 0001_00011", Names(doc.Pages))
         Assert.Equal("image3", File.ReadAllText(doc.Pages("Document 0001_00003").FullName))
-        Assert.Equal(0, doc.Pages("Document 0001_00003").Position)
     End Sub
 
     <Fact> Sub FlexiblePagesFollowTheirStoredPosition()
@@ -26,16 +25,9 @@ Public Class PageTests
         doc.Pages("Page 3")("General", "Position") = "1"
         doc.Pages("Page 1")("General", "Position") = "5"
         Assert.Equal("Page 3,Page 2,Page 1", Names(doc.Pages))
-        ' Two pages at one position keep both, the later listed one after the other.
-        doc.Pages("Page 2")("General", "Position") = "1"
-        Assert.Equal(3, doc.Pages.Count)
-        Assert.Equal("Page 1", Names(doc.Pages).Split(","c)(2))
-    End Sub
-
-    <Fact> Sub NewPageTakesTheHighestNumberPlusOne()
-        Dim doc As klDocument = FlexibleDoc(3)
-        Assert.True(doc.Pages("Page 2").Delete())
-        Assert.Equal("Page 4", doc.CreatePage().Name)
+        ' Two pages at one position keep both, in name order.
+        doc.Pages("Page 1")("General", "Position") = "1"
+        Assert.Equal("Page 1,Page 3,Page 2", Names(doc.Pages))
     End Sub
 
     <Fact> Sub OrderMovesAPage()

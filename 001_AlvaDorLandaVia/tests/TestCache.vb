@@ -1,8 +1,9 @@
-' Makes an empty cache folder for one test, with a repository.ini unless asked not to.
+' Makes an empty cache folder for one test, with a repository.ini unless asked not to. Its name
+' holds a dot, as a user folder such as john.doe does.
 Module TestCache
 
     Function NewFolder() As String
-        Dim dir As String = Path.Combine(Path.GetTempPath(), "landavia" & Guid.NewGuid().ToString("N"))
+        Dim dir As String = Path.Combine(Path.GetTempPath(), "landavia." & Guid.NewGuid().ToString("N"))
         Directory.CreateDirectory(dir)
         Return dir
     End Function
