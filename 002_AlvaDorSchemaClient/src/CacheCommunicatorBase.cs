@@ -45,7 +45,8 @@ namespace AlvaDor.Schema.Client
 
         /// <summary>
         /// Library names match without case; an empty content type matches every class of the
-        /// library. Null when nothing is cached.
+        /// library, and so does any content type for a SharePoint 2003 schema, whose source
+        /// ignores it. Null when nothing is cached.
         /// </summary>
         internal override List<DocumentClassBase> GetDocumentClassesByLibraryAndContentType(string libName, string contentType)
         {
@@ -54,7 +55,7 @@ namespace AlvaDor.Schema.Client
             return all.FindAll(delegate(DocumentClassBase dc)
             {
                 return dc.LibraryName.Equals(libName, StringComparison.CurrentCultureIgnoreCase)
-                    && (string.IsNullOrEmpty(contentType) || contentType.Equals(dc.ContentType, StringComparison.CurrentCultureIgnoreCase));
+                    && (string.IsNullOrEmpty(contentType) || SchemaSource == SiteType.SharePoint2003 || contentType.Equals(dc.ContentType, StringComparison.CurrentCultureIgnoreCase));
             });
         }
 

@@ -49,7 +49,6 @@ namespace AlvaDor.Schema.Client
                 }
                 return SiteType.Unknown;
             }
-            set { base.SchemaSource = value; }
         }
 
         internal override bool IsSourceAvailable(int timeOut)

@@ -5,8 +5,8 @@ using System.Web;
 namespace AlvaDor.Schema.Client
 {
     /// <summary>
-    /// Keeps a site's schema in the ASP.NET cache of the running web application, keyed by
-    /// SchemaKeyFile or else by the site URL, together with the kind of source it came from.
+    /// Keeps a site's schema in the ASP.NET cache of the running web application, keyed by the
+    /// site URL, together with the kind of source it came from.
     /// </summary>
     internal class HttpCacheComm : CacheCommunicatorBase
     {
@@ -17,7 +17,7 @@ namespace AlvaDor.Schema.Client
 
         private string Key
         {
-            get { return "AlvaDor.Schema:" + (SchemaKeyFile != string.Empty ? SchemaKeyFile : GetPathCompliantUrl(RootUrl)); }
+            get { return "AlvaDor.Schema:" + GetPathCompliantUrl(RootUrl); }
         }
 
         private KeyValuePair<SiteType, DocumentClassBase[]>? Cached
@@ -28,7 +28,6 @@ namespace AlvaDor.Schema.Client
         internal override SiteType SchemaSource
         {
             get { return Cached.HasValue ? Cached.Value.Key : base.SchemaSource; }
-            set { base.SchemaSource = value; }
         }
 
         internal override bool IsSourceAvailable(int timeOut)

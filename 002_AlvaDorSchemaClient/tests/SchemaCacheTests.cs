@@ -38,6 +38,16 @@ namespace AlvaDor.Schema.Client.Tests
             Assert.Null(new Site(url).GetCachedDocumentClasses());
         }
 
+        [Fact]
+        public void CachedClassesOfA2003LibraryAreTheSourcesAnswer()
+        {
+            // A 2003 source has one class a library and ignores the content type asked for.
+            string url = Url("sp2003");
+            Assert.Equal(new[] { "Shared Documents" }, Names(new Site(url).GetDocumentClassesByLibraryAndContentType("Shared Documents", "Memo")));
+            Assert.NotNull(new Site(url).GetCachedDocumentClasses());
+            Assert.Equal(new[] { "Shared Documents" }, Names(new Site(url).GetDocumentClassesByLibraryAndContentType("Shared Documents", "Memo", false)));
+        }
+
         /// <summary>
         /// Runs a test as a web application would, with HttpContext.Current set. That also turns
         /// on ASP.NET's configuration for the whole application domain, so it runs in one of its
@@ -87,6 +97,10 @@ namespace AlvaDor.Schema.Client.Tests
             {
                 string url = WebUrl();
                 new Site(url).GetDocumentClasses();
+                KeyValuePair<SiteType, DocumentClassBase[]> held = HttpContext.Current.Cache.Cast<System.Collections.DictionaryEntry>()
+                    .Select(e => e.Value).OfType<KeyValuePair<SiteType, DocumentClassBase[]>>().Single();
+                Assert.Equal(SiteType.SharePoint2003, held.Key);
+                Assert.Equal(new[] { "Shared Documents" }, Names(held.Value));
                 Site again = new Site(url);
                 Assert.True(again.IsValidCredentials());
                 Assert.Equal(SiteType.SharePoint2003, again.SiteSchemaType);

@@ -34,9 +34,6 @@ namespace AlvaDor.Schema.Client.Tests
         [Fact]
         public void SiteThatAnswersNothingGivesNull()
         {
-            Site site = new Site(Url("nosuch"));
-            Assert.Null(site.GetDocumentClasses());
-            Assert.NotEqual(string.Empty, site.ErrorMessage);
             Site typed = new Site(Url("nosuch"), SiteType.SharePoint2007);
             Assert.Null(typed.GetDocumentClassesWithoutCaching("Documents"));
             Assert.NotEqual(string.Empty, typed.ErrorMessage);

@@ -27,6 +27,10 @@ namespace SchemaServer
 
         private static string _sites;
 
+        // Built once each: XmlSerializer does not cache what it generates for a given root.
+        private static readonly XmlSerializer ClassesReader = new XmlSerializer(typeof(DocumentClassBase[]), new XmlRootAttribute("ArrayOfDocumentClassBase") { Namespace = IndexNs });
+        private static readonly Dictionary<Type, XmlSerializer> Writers = new Dictionary<Type, XmlSerializer>();
+
         private static int Main(string[] args)
         {
             if (args.Length < 1)
@@ -177,8 +181,6 @@ namespace SchemaServer
                     return Respond(IndexNs, op, Serialize(classes.ToArray()));
                 case "GetDocumentClass":
                     return Respond(IndexNs, op, Serialize(classes.Find(dc => dc.DocumentClassName == Arg(call, "documentClassName"))));
-                case "GetDocumentClassesForSite":
-                    return Respond(IndexNs, op, Serialize(classes.FindAll(dc => Match(dc, site, null, null)).ToArray()));
                 case "GetDocumentClassesForLibrary":
                     return Respond(IndexNs, op, Serialize(classes.FindAll(dc => Match(dc, site, lib, null)).ToArray()));
                 case "GetDocumentClassesForContentType":
@@ -208,7 +210,7 @@ namespace SchemaServer
         {
             using (FileStream fs = File.OpenRead(Path.Combine(folder, "index.xml")))
             {
-                List<DocumentClassBase> classes = new List<DocumentClassBase>((DocumentClassBase[])new XmlSerializer(typeof(DocumentClassBase[]), new XmlRootAttribute("ArrayOfDocumentClassBase") { Namespace = IndexNs }).Deserialize(fs));
+                List<DocumentClassBase> classes = new List<DocumentClassBase>((DocumentClassBase[])ClassesReader.Deserialize(fs));
                 string root = siteUrl.Substring(0, siteUrl.IndexOf('/', "http://".Length));
                 foreach (DocumentClassBase dc in classes)
                     dc.SiteUrl = string.IsNullOrEmpty(dc.SiteUrl) ? siteUrl : root + dc.SiteUrl;
@@ -284,9 +286,12 @@ namespace SchemaServer
         private static string Serialize(object value)
         {
             if (value == null) return null;
+            XmlSerializer writer;
+            if (!Writers.TryGetValue(value.GetType(), out writer))
+                Writers[value.GetType()] = writer = new XmlSerializer(value.GetType(), new XmlRootAttribute("Result") { Namespace = IndexNs });
             StringBuilder sb = new StringBuilder();
             using (XmlWriter w = XmlWriter.Create(sb, new XmlWriterSettings { OmitXmlDeclaration = true }))
-                new XmlSerializer(value.GetType(), new XmlRootAttribute("Result") { Namespace = IndexNs }).Serialize(w, value);
+                writer.Serialize(w, value);
             // Only the content of the element is wanted; the caller names the result element.
             XmlDocument doc = new XmlDocument();
             doc.LoadXml(sb.ToString());
