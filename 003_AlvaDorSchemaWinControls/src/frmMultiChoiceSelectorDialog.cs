@@ -96,11 +96,9 @@ namespace AlvaDor.Schema.WinControls
 
         private void btnSelectSelected_Click(object sender, EventArgs e)
         {
-            // Index stays 0: removing the item from Items also drops it from SelectedItems, so the
-            // next selected item shifts to index 0.
-            for (int i = 0; i < liAvailable.SelectedItems.Count; i++, i--)
+            // Loops over a copy of the selection, which a list box may change as items are removed.
+            foreach (LookupItem item in new System.Collections.ArrayList(liAvailable.SelectedItems))
             {
-                LookupItem item = (LookupItem)liAvailable.SelectedItems[i];
                 liSelected.Items.Add(item);
                 liAvailable.Items.Remove(item);
             }
@@ -108,11 +106,9 @@ namespace AlvaDor.Schema.WinControls
 
         private void btnDeselectSelected_Click(object sender, EventArgs e)
         {
-            // Same index-0 pattern as the select button: each removal shrinks SelectedItems until
-            // none are left.
-            for (int i = 0; i < liSelected.SelectedItems.Count; i++, i--)
+            // A copy of the selection, as for the select button.
+            foreach (LookupItem item in new System.Collections.ArrayList(liSelected.SelectedItems))
             {
-                LookupItem item = (LookupItem)liSelected.SelectedItems[i];
                 liAvailable.Items.Add(item);
                 liSelected.Items.Remove(item);
             }

@@ -13,7 +13,8 @@ namespace AlvaDor.Schema.WinControls.Tests
     {
         private static readonly List<LookupItem> Choices = new List<LookupItem>
         {
-            new LookupItem { Id = 1, Value = "One" }, new LookupItem { Id = 3, Value = "Red" }, new LookupItem { Id = 12, Value = "Blue" }
+            new LookupItem { Id = 1, Value = "One" }, new LookupItem { Id = 3, Value = "Red" }, new LookupItem { Id = 12, Value = "Blue" },
+            new LookupItem { Id = 20, Value = "Green" }, new LookupItem { Id = 21, Value = "Gold" }
         };
 
         private static ListBox List(Form form, string name) { return (ListBox)form.Controls[name]; }
@@ -26,7 +27,7 @@ namespace AlvaDor.Schema.WinControls.Tests
             using (frmMultiChoiceSelectorDialog dialog = new frmMultiChoiceSelectorDialog(Choices))
             {
                 dialog.SetValue("3;#Red;#12;#Blue");
-                Assert.Equal(new object[] { Choices[0] }, List(dialog, "liAvailable").Items.Cast<object>());
+                Assert.Equal(new object[] { Choices[0], Choices[3], Choices[4] }, List(dialog, "liAvailable").Items.Cast<object>());
                 Assert.Equal("3;#Red;#12;#Blue;#", dialog.GetValue());
                 dialog.SetValue("12");
                 Assert.Equal("12", dialog.GetValue());
@@ -43,17 +44,19 @@ namespace AlvaDor.Schema.WinControls.Tests
             {
                 dialog.Show();
                 dialog.SetValue("");
-                Click(dialog, "btnSelectAll");
-                Assert.Equal("1;#One;#3;#Red;#12;#Blue;#", dialog.GetValue());
-                List(dialog, "liSelected").SetSelected(1, true);
-                Click(dialog, "btnDeselectSelected");
-                Assert.Equal("1;#One;#12;#Blue;#", dialog.GetValue());
-                List(dialog, "liAvailable").SetSelected(0, true);
+                List(dialog, "liAvailable").SetSelected(1, true);
+                List(dialog, "liAvailable").SetSelected(3, true);
                 Click(dialog, "btnSelectSelected");
-                Assert.Equal("1;#One;#12;#Blue;#3;#Red;#", dialog.GetValue());
+                Assert.Equal("3;#Red;#20;#Green;#", dialog.GetValue());
+                Click(dialog, "btnSelectAll");
+                Assert.Equal("3;#Red;#20;#Green;#1;#One;#12;#Blue;#21;#Gold;#", dialog.GetValue());
+                List(dialog, "liSelected").SetSelected(0, true);
+                List(dialog, "liSelected").SetSelected(2, true);
+                Click(dialog, "btnDeselectSelected");
+                Assert.Equal("20;#Green;#12;#Blue;#21;#Gold;#", dialog.GetValue());
                 Click(dialog, "btnDeselectAll");
                 Assert.Equal("", dialog.GetValue());
-                Assert.Equal(3, List(dialog, "liAvailable").Items.Count);
+                Assert.Equal(5, List(dialog, "liAvailable").Items.Count);
             }
         }
 

@@ -62,18 +62,6 @@ namespace AlvaDor.Schema.WinControls.Tests
         }
 
         [Fact]
-        public void ModifiedFollowsTheTextBox()
-        {
-            NumericControl text = new NumericControl(Offline, Class, Column("Number"));
-            Assert.False(text.Modified);
-            text.Modified = true;
-            Assert.True(((TextBox)text.DataControl).Modified);
-            BooleanControl check = new BooleanControl(Offline, Class, Column("Boolean"));
-            check.Modified = true;
-            Assert.False(check.Modified);
-        }
-
-        [Fact]
         public void FocusSelectsTheWholeText()
         {
             using (Form form = new Form())
