@@ -24,7 +24,7 @@ Imports System.Windows.Forms
 	Private mScannerID As String = ""
 	Private repINIFile As String
 	''' <summary>
-	''' Only CreateBatch checks this flag. Nothing sets it back to True.
+	''' Only CreateBatch checks this flag. Setting Path sets it anew.
 	''' </summary>
 	Private pathFound As Boolean = True
 #End Region
@@ -57,6 +57,7 @@ Imports System.Windows.Forms
 		End Get
 		Set(ByVal Value As String)
 			mPath = FixDir(Value)
+			pathFound = True
 			If Not Directory.Exists(mPath) Then
 				errMessage = "Cache Path " & mPath & " does not exist"
 				pathFound = False
@@ -164,10 +165,11 @@ Imports System.Windows.Forms
 				batch = New klBatch(Me, bName, lock, "")
 				batch.CacheType = mCacheStyle
 
-				' Generated names end with the scanner ID, so Position is set from the daily
-				' counter only when the ID is empty or made of digits. For example, "X00042"
-				' gives 42.
-				If IsNumeric(Right$(bName, 5)) Then batch.Position = CLng(Right$(bName, 5))
+				' Position is set from the five digits before the scanner ID of a generated name,
+				' and from the last five characters of a given one. For example, "X00042" gives 42.
+				Dim counter As String = Right$(bName, 5)
+				If bName <> name Then counter = Mid$(bName, 9, 5)
+				If IsNumeric(counter) Then batch.Position = CLng(counter)
 				' A name already in the collection throws here, and the call returns Nothing.
 				mBatches.Add(batch, batch.Name)
 			Else
@@ -178,6 +180,8 @@ Imports System.Windows.Forms
 			If lock Then batch.LockBatch()
 			Return batch
 		Catch e As Exception
+			' A batch that was made but not added releases the lock it took.
+			If Not IsNothing(batch) Then batch.Dispose()
 			errMessage = e.Message
 			errDetail = e.ToString
 			Return Nothing
@@ -280,7 +284,8 @@ Imports System.Windows.Forms
 			End If
 			Array.Sort(batchDirs)
 			For Each dir As String In batchDirs
-				If dir.IndexOf(batchName) > -1 Then
+				' Only the batch's own folder, with or without a phase, matches.
+				If System.IO.Path.GetFileName(dir) = batchName Or System.IO.Path.GetFileName(dir).StartsWith(batchName & ".") Then
 					BatchesDirectory = System.IO.Path.GetFileName(dir)
 					Exit For
 				End If
@@ -348,7 +353,7 @@ Imports System.Windows.Forms
 		'Defect 10772
 		'Fixed and issue with the 6.0 Wizard where it sets the repository.ini as read only.
 		Dim repIniFileInfo As New FileInfo(repINIFile)
-		repIniFileInfo.Attributes = FileAttributes.Normal
+		If repIniFileInfo.Exists Then repIniFileInfo.Attributes = FileAttributes.Normal
 		'End Defect 10772
 		WritePrivateProfileString("Batch", "Day", lngDayDocs.ToString, repINIFile)
 		WritePrivateProfileString("Batch", "LastDate", Now.ToShortDateString(), repINIFile)

@@ -84,9 +84,9 @@ Public Class klCacheLogger
             & DELIM & vlngBlankPages.ToString & DELIM & vlngBarPatchPages.ToString
 
             ' The user name becomes part of the file name, so it must hold only valid
-            ' file-name characters. Month and day are not zero-padded, so month 3 and day 7
-            ' give a name ending in 37.stats.
-            strLog = mobjRep.Path & "\stats\" & mstrUserName & Now.Year.ToString & Now.Month.ToString & Now.Day.ToString & ".stats"
+            ' file-name characters. Month and day are zero-padded, so March 7 gives a name
+            ' ending in 0307.stats.
+            strLog = mobjRep.Path & "\stats\" & mstrUserName & Now.Year.ToString & Now.Month.ToString("00") & Now.Day.ToString("00") & ".stats"
 
             ' Append mode creates the file if it is missing and otherwise adds to the end.
             oSR = New IO.StreamWriter(strLog, True)
@@ -130,7 +130,7 @@ Public Class klCacheLogger
             strLogEntry = "Scan" & DELIM & Now & DELIM & mstrUserName & DELIM & vlngBatches.ToString & DELIM & vlngDocs.ToString _
             & DELIM & vlngPages.ToString & DELIM & mstrScannerID & DELIM & vlngBlankPages.ToString & DELIM & vlngBarPatchPages.ToString & DELIM & vlngReScans.ToString
 
-            strLog = mobjRep.Path & "\stats\" & mstrUserName & Now.Year.ToString & Now.Month.ToString & Now.Day.ToString & ".stats"
+            strLog = mobjRep.Path & "\stats\" & mstrUserName & Now.Year.ToString & Now.Month.ToString("00") & Now.Day.ToString("00") & ".stats"
 
             oSR = New IO.StreamWriter(strLog, True)
             oSR.WriteLine(strLogEntry)
@@ -169,7 +169,7 @@ Public Class klCacheLogger
             strLogEntry = "Index" & DELIM & Now & DELIM & mstrUserName & DELIM & vlngBatches.ToString & DELIM & vlngDocs.ToString _
             & DELIM & vlngRejects.ToString
 
-            strLog = mobjRep.Path & "\stats\" & mstrUserName & Now.Year.ToString & Now.Month.ToString & Now.Day.ToString & ".stats"
+            strLog = mobjRep.Path & "\stats\" & mstrUserName & Now.Year.ToString & Now.Month.ToString("00") & Now.Day.ToString("00") & ".stats"
 
             oSR = New IO.StreamWriter(strLog, True)
             oSR.WriteLine(strLogEntry)

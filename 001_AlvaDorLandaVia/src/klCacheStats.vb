@@ -43,6 +43,8 @@ Public Class klCacheStats
         End Get
         Set(ByVal Value As String)
             mConnString = Value
+            ' A connection already made is closed between calls, so it takes the new string.
+            If Not IsNothing(mConn) Then mConn.ConnectionString = Value
         End Set
     End Property
 
@@ -267,12 +269,11 @@ Public Class klCacheStats
                                 ' column order of Event_Archive as created in
                                 ' CreateDatabaseLayout. Reordering either side shifts data
                                 ' into the wrong columns or fails on type. The date goes
-                                ' between # delimiters in the default string form of the row's
-                                ' value.
+                                ' between # delimiters, month first.
                                 sql = "INSERT INTO Event_Archive Values('" & SqlText(.Item("ScannerID")) & _
                                       "','" & SqlText(.Item("BatchName")) & _
                                       "','" & SqlText(.Item("Operation")) & _
-                                      "',#" & .Item("DateTime") & _
+                                      "',#" & SqlDate(.Item("DateTime")) & _
                                       "#,'" & SqlText(.Item("UserName")) & _
                                       "'," & .Item("Documents") & _
                                       "," & .Item("Pages") & _
@@ -320,7 +321,7 @@ Public Class klCacheStats
                                 ' IndexingStats_Archive: UserName, IndexDate, Batches,
                                 ' Documents, Rejects.
                                 sql = "INSERT INTO IndexingStats_Archive Values('" & SqlText(.Item("UserName")) & _
-                                      "',#" & .Item("IndexDate") & _
+                                      "',#" & SqlDate(.Item("IndexDate")) & _
                                       "#," & .Item("Batches") & _
                                       "," & .Item("Documents") & _
                                       "," & .Item("Rejects") & _
@@ -357,7 +358,7 @@ Public Class klCacheStats
                                 ' Positional insert; ScannerID sits sixth here because
                                 ' ScannerStats_Archive is created with it in that place.
                                 sql = "INSERT INTO ScannerStats_Archive Values('" & SqlText(.Item("UserName")) & _
-                                      "',#" & .Item("ScanDate") & _
+                                      "',#" & SqlDate(.Item("ScanDate")) & _
                                       "#," & .Item("Batches") & _
                                       "," & .Item("Documents") & _
                                       "," & .Item("Pages") & _
@@ -398,7 +399,7 @@ Public Class klCacheStats
                                 sql = "INSERT INTO Event_Archive Values('" & SqlText(.Item("ScannerID")) & _
                                       "','" & SqlText(.Item("BatchName")) & _
                                       "','" & SqlText(.Item("Operation")) & _
-                                      "','" & .Item("DateTime") & _
+                                      "','" & SqlDate(.Item("DateTime")) & _
                                       "','" & SqlText(.Item("UserName")) & _
                                       "'," & .Item("Documents") & _
                                       "," & .Item("Pages") & _
@@ -430,7 +431,7 @@ Public Class klCacheStats
                         For Each row In ds.Tables(0).Rows
                             With row
                                 sql = "INSERT INTO IndexingStats_Archive Values('" & SqlText(.Item("UserName")) & _
-                                      "','" & .Item("IndexDate") & _
+                                      "','" & SqlDate(.Item("IndexDate")) & _
                                       "'," & .Item("Batches") & _
                                       "," & .Item("Documents") & _
                                       "," & .Item("Rejects") & _
@@ -461,7 +462,7 @@ Public Class klCacheStats
                         For Each row In ds.Tables(0).Rows
                             With row
                                 sql = "INSERT INTO ScannerStats_Archive Values('" & SqlText(.Item("UserName")) & _
-                                      "','" & .Item("ScanDate") & _
+                                      "','" & SqlDate(.Item("ScanDate")) & _
                                       "'," & .Item("Batches") & _
                                       "," & .Item("Documents") & _
                                       "," & .Item("Pages") & _
@@ -519,14 +520,14 @@ Public Class klCacheStats
 
         Try
             If Connect() Then
-                ' Now carries both date and time and is written in its default string form for
-                ' the current culture. Jet needs the # delimiters, while other providers get
+                ' Now carries both date and time and is written month first, whatever the
+                ' current culture. Jet needs the # delimiters, while other providers get
                 ' quoted text.
                 sql = "INSERT INTO Event(ScannerID,BatchName,Operation, [DateTime], UserName, Documents, Pages, BlankPages, BarPatchPages)"
                 If IsJet Then
-                    sql &= " VALUES('" & SqlText(mScannerID) & "','" & SqlText(batchName) & "','" & SqlText(operation) & "',#" & Now & "#"
+                    sql &= " VALUES('" & SqlText(mScannerID) & "','" & SqlText(batchName) & "','" & SqlText(operation) & "',#" & SqlDate(Now) & "#"
                 Else
-                    sql &= " VALUES('" & SqlText(mScannerID) & "','" & SqlText(batchName) & "','" & SqlText(operation) & "','" & Now & "'"
+                    sql &= " VALUES('" & SqlText(mScannerID) & "','" & SqlText(batchName) & "','" & SqlText(operation) & "','" & SqlDate(Now) & "'"
                 End If
                 sql &= ",'" & SqlText(mUserName) & "'," & docs & "," & pages & "," & blankPages & "," & barPatchPages & ")"
                 cmd = New OleDbCommand(sql, mConn)
@@ -582,12 +583,11 @@ Public Class klCacheStats
         Try
             If Connect() Then
                 If IsJet Then
-                    ' Format drops the time, so the key is the date only; the INSERT below
-                    ' writes the same string. The "/" in the format becomes the current
-                    ' culture's date separator.
-                    sql = "SELECT * FROM ScannerStats WHERE UserName = '" & SqlText(mUserName) & "' AND ScannerID = '" & SqlText(mScannerID) & "' AND ScanDate = #" & Format(Now, "MM/dd/yyyy") & "#;"
+                    ' The pattern drops the time, so the key is the date only; the INSERT below
+                    ' writes the same string, with "/" whatever the current culture.
+                    sql = "SELECT * FROM ScannerStats WHERE UserName = '" & SqlText(mUserName) & "' AND ScannerID = '" & SqlText(mScannerID) & "' AND ScanDate = #" & SqlDate(Now, "MM/dd/yyyy") & "#;"
                 Else
-                    sql = "SELECT * FROM ScannerStats WHERE UserName = '" & SqlText(mUserName) & "' AND ScannerID = '" & SqlText(mScannerID) & "' AND ScanDate = '" & Format(Now, "MM/dd/yyyy") & "';"
+                    sql = "SELECT * FROM ScannerStats WHERE UserName = '" & SqlText(mUserName) & "' AND ScannerID = '" & SqlText(mScannerID) & "' AND ScanDate = '" & SqlDate(Now, "MM/dd/yyyy") & "';"
                 End If
 
                 ds = New DataSet
@@ -609,9 +609,9 @@ Public Class klCacheStats
                             CInt(row("Pages")) + pages & " WHERE UserName = '" & _
                             SqlText(mUserName) & "' AND ScannerID = '" & SqlText(mScannerID) & "' AND "
                     If IsJet Then
-                        sql &= "ScanDate = #" & Format(Now, "MM/dd/yyyy") & "#;"
+                        sql &= "ScanDate = #" & SqlDate(Now, "MM/dd/yyyy") & "#;"
                     Else
-                        sql &= "ScanDate = '" & Format(Now, "MM/dd/yyyy") & "';"
+                        sql &= "ScanDate = '" & SqlDate(Now, "MM/dd/yyyy") & "';"
                     End If
                     cmd = New OleDbCommand(sql, mConn)
 
@@ -630,9 +630,9 @@ Public Class klCacheStats
                     ' order.
                     sql &= "'" & SqlText(mUserName) & "'"
                     If IsJet Then
-                        sql &= ",#" & Format(Now, "MM/dd/yyyy") & "#"
+                        sql &= ",#" & SqlDate(Now, "MM/dd/yyyy") & "#"
                     Else
-                        sql &= ",'" & Format(Now, "MM/dd/yyyy") & "'"
+                        sql &= ",'" & SqlDate(Now, "MM/dd/yyyy") & "'"
                     End If
                     sql &= "," & batches
                     sql &= "," & docs
@@ -687,9 +687,9 @@ Public Class klCacheStats
         Try
             If Connect() Then
                 If IsJet Then
-                    sql = "SELECT * FROM IndexingStats WHERE UserName = '" & SqlText(mUserName) & "' AND IndexDate = #" & Format(Now, "MM/dd/yyyy") & "#;"
+                    sql = "SELECT * FROM IndexingStats WHERE UserName = '" & SqlText(mUserName) & "' AND IndexDate = #" & SqlDate(Now, "MM/dd/yyyy") & "#;"
                 Else
-                    sql = "SELECT * FROM IndexingStats WHERE UserName = '" & SqlText(mUserName) & "' AND IndexDate = '" & Format(Now, "MM/dd/yyyy") & "';"
+                    sql = "SELECT * FROM IndexingStats WHERE UserName = '" & SqlText(mUserName) & "' AND IndexDate = '" & SqlDate(Now, "MM/dd/yyyy") & "';"
                 End If
 
                 ds = New DataSet
@@ -701,9 +701,9 @@ Public Class klCacheStats
                     ' Rejects=3.
                     sql = "UPDATE IndexingStats SET Batches=" & CInt(row("Batches")) + batches & ", Rejects=" & CInt(row("Rejects")) + rejects & ", Documents=" & CInt(row("Documents")) + docs & " WHERE UserName = '" & SqlText(mUserName) & "' AND "
                     If IsJet Then
-                        sql &= "IndexDate = #" & Format(Now, "MM/dd/yyyy") & "#;"
+                        sql &= "IndexDate = #" & SqlDate(Now, "MM/dd/yyyy") & "#;"
                     Else
-                        sql &= "IndexDate = '" & Format(Now, "MM/dd/yyyy") & "';"
+                        sql &= "IndexDate = '" & SqlDate(Now, "MM/dd/yyyy") & "';"
                     End If
                     cmd = New OleDbCommand(sql, mConn)
 
@@ -719,10 +719,10 @@ Public Class klCacheStats
                     'this user has not done indexing yet so add a row
                     sql = "INSERT INTO IndexingStats (UserName, IndexDate, Batches, Documents, Rejects) VALUES ("
                     sql &= "'" & SqlText(mUserName) & "'"
-                    If Mid(mProvider, 1, 13) = "Microsoft.Jet" Then
-                        sql &= ",#" & Format(Now, "MM/dd/yyyy") & "#"
+                    If IsJet Then
+                        sql &= ",#" & SqlDate(Now, "MM/dd/yyyy") & "#"
                     Else
-                        sql &= ",'" & Format(Now, "MM/dd/yyyy") & "'"
+                        sql &= ",'" & SqlDate(Now, "MM/dd/yyyy") & "'"
                     End If
                     sql &= "," & batches
                     sql &= "," & docs
@@ -803,6 +803,13 @@ Public Class klCacheStats
         ' Convert.ToString turns Nothing and DBNull into "". Only single quotes change: it's
         ' becomes it''s.
         Return Convert.ToString(value).Replace("'", "''")
+    End Function
+
+    ''' <summary>
+    ''' writes a date month first with "/" for a SQL date literal, whatever the current culture
+    ''' </summary>
+    Private Function SqlDate(ByVal value As Date, Optional ByVal pattern As String = "MM/dd/yyyy HH:mm:ss") As String
+        Return value.ToString(pattern, Globalization.CultureInfo.InvariantCulture)
     End Function
 
 #End Region

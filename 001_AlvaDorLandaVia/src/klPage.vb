@@ -314,10 +314,9 @@ Public Class klPage : Implements IDisposable
                 If Not pg.Name = Name Then
 
                     pg.Position = currentPosition
+                    currentPosition += 1
 
                 End If
-
-                currentPosition += 1
 
             Next
 
@@ -328,10 +327,6 @@ Public Class klPage : Implements IDisposable
             mDoc.Batch.Cache.errMessage = ex.Message
 
         Finally
-
-            If Not IsNothing(pg) Then
-                pg.Dispose()
-            End If
 
             pg = Nothing
 
@@ -431,7 +426,7 @@ Public Class klPage : Implements IDisposable
         mFullName = fullName
         mINIFile = System.IO.Path.ChangeExtension(mFullName, "ini")
         If File.Exists(mINIFile) Then
-            mPageNum = Me.Setting("General", "Position")
+            mPageNum = Val(Me.Setting("General", "Position"))
         End If
         mName = System.IO.Path.GetFileNameWithoutExtension(mFullName)
         ' With no stored position, the number comes from the file name. For example, "Page 12"
@@ -443,16 +438,16 @@ Public Class klPage : Implements IDisposable
                 If stNum.IndexOf("(") > -1 Then
                     stNum = stNum.Substring(0, stNum.IndexOf("("))
                 End If
-                If Not IsNumeric(stNum) Then
-                    mPageNum = 1
-                Else
-
-                    mPageNum = CInt(stNum)
-                End If
-
-                Me.Setting("General", "Position") = mPageNum.ToString
-
             End If
+            If Not IsNumeric(stNum) Then
+                mPageNum = 1
+            Else
+
+                mPageNum = CInt(stNum)
+            End If
+
+            Me.Setting("General", "Position") = mPageNum.ToString
+
         End If
 
     End Sub

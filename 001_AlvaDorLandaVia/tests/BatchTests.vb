@@ -51,6 +51,10 @@ Public Class BatchTests
         cache.CreateBatch(False, "B12").Phase = "Index"
         Assert.Equal("Scan", cache.OpenBatch("B1", "", False).Phase)
         Assert.False(Directory.Exists(cache.Path & "B1.Index"))
+        ' Nor is a folder whose name holds the name further on.
+        cache.CreateBatch(False, "AB3").Phase = "Scan"
+        Assert.Equal("", cache.OpenBatch("B3", "", False).Phase)
+        Assert.True(Directory.Exists(cache.Path & "B3"))
     End Sub
 
     <Fact> Sub LockRules()

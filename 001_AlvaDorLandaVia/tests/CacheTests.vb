@@ -53,10 +53,10 @@ Public Class CacheTests
         Assert.False(File.Exists(cache.Path & "Morning.lock"))
     End Sub
 
-    <Fact> Sub GeneratedNameNeedsRepositoryIni()
+    <Fact> Sub GeneratedNameStartsRepositoryIni()
         Dim cache As New klCache(NewFolder())
-        Assert.Null(cache.CreateBatch(False))
-        Assert.Contains("repository.ini", cache.ErrorMessage)
+        Assert.Equal(Today() & "00001", cache.CreateBatch(False).Name)
+        Assert.Equal("1", cache("Batch", "Day"))
     End Sub
 
 End Class

@@ -10,7 +10,7 @@ Public Class LoggerTests
         Assert.True(logger.WriteScanStats(1, 0, 2, 5, 1, 0))
         logger.AsciiDelimiter = "|"
         Assert.True(logger.WriteIndexStats(1, 3, 2))
-        Dim file As String = Path.Combine(cache.Path, "stats", "ann" & Now.Year & Now.Month & Now.Day & ".stats")
+        Dim file As String = Path.Combine(cache.Path, "stats", "ann" & Today() & ".stats")
         Dim lines As String() = System.IO.File.ReadAllLines(file)
         Assert.Equal(3, lines.Length)
         Assert.StartsWith("Event,", lines(0))

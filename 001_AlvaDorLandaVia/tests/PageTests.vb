@@ -35,6 +35,20 @@ Public Class PageTests
         doc.Pages("Page 4").Order(2)
         Assert.Equal("Page 1,Page 4,Page 2,Page 3", Names(doc.Pages))
         Assert.Equal(4, doc.Pages("Page 3").Position)
+        ' A move to a later slot renumbers the others from 1, and every page stays usable.
+        doc.Pages("Page 1").Order(3)
+        Assert.Equal(4, doc.Clone(False).Pages.Count)
+        Assert.Equal("Page 4,Page 2,Page 1,Page 3", Names(doc.Pages))
+        Assert.Equal(4, doc.Pages("Page 3").Position)
+    End Sub
+
+    <Fact> Sub PageWithoutStoredPositionTakesItsNumber()
+        Dim doc As klDocument = FlexibleDoc(0)
+        File.WriteAllText(doc.FullName & "Page 12.tif", "image12")
+        File.WriteAllText(doc.FullName & "Page 2.tif", "image2")
+        File.WriteAllText(doc.FullName & "Page 2.ini", "[General]" & vbLf & "Side=front" & vbLf)
+        Assert.Equal("Page 2,Page 12", Names(doc.Pages))
+        Assert.Equal(12, doc.Pages("Page 12").Position)
     End Sub
 
     <Fact> Sub DeleteTakesCompanionFiles()
