@@ -12,8 +12,9 @@ namespace AlvaDor.Schema.Client
     class KLSchemaComm : CommunicatorBase
     {
         /// <summary>
-        /// Set only by a successful HasUpdates. After that, every lookup is answered from this
-        /// snapshot instead of the service, and it is never cleared.
+        /// Set only by a successful HasUpdates to the changed classes. Lookups by name, and by
+        /// library and content type, are answered from it when it holds a match; anything else
+        /// asks the service.
         /// </summary>
         private List<DocumentClassBase> _updatedClasses;
 
@@ -62,11 +63,6 @@ namespace AlvaDor.Schema.Client
             
             try
             {
-                // Once HasUpdates has found changes, the refreshed set is returned as-is, even
-                // though it may hold only the updated classes.
-                if (_updatedClasses != null)
-                    return _updatedClasses;
-
                 indxService = InitSchemaObject();
                 resp = indxService.GetAllDocumentClasses();
                 classes = arrConverter.ToGenericList(resp);
@@ -107,23 +103,24 @@ namespace AlvaDor.Schema.Client
 
             try
             {
-                // The cached path filters by library and content type while ignoring case; an
-                // empty contentType matches every class in the library. The url argument is not
-                // checked here.
-                if (_updatedClasses != null)
+                // The cached path filters by site, library and content type while ignoring case.
+                // It serves a content type only, since it may hold just some classes of a
+                // library; with no cached match the service is asked.
+                if (_updatedClasses != null && !String.IsNullOrEmpty(contentType))
                 {
                     classes = new List<DocumentClassBase>();
                     foreach (DocumentClassBase dc in _updatedClasses)
                     {
-                        if (dc.LibraryName.Equals(libName,StringComparison.CurrentCultureIgnoreCase))
+                        if (dc.LibraryName.Equals(libName,StringComparison.CurrentCultureIgnoreCase) && String.Equals((dc.SiteUrl ?? "").TrimEnd('/'), url.TrimEnd('/'), StringComparison.OrdinalIgnoreCase))
                         {
-                            if (dc.ContentType.Equals(contentType, StringComparison.CurrentCultureIgnoreCase) || String.IsNullOrEmpty(contentType))
+                            if (dc.ContentType.Equals(contentType, StringComparison.CurrentCultureIgnoreCase))
                             {
                                 classes.Add(dc);
                             }
                         }
                     }
-                    return classes;
+                    if (classes.Count > 0)
+                        return classes;
                 }
 
                 indxService = InitSchemaObject();

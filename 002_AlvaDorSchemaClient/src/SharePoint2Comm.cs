@@ -1,5 +1,6 @@
 using System;
 using System.Collections.Generic;
+using System.Globalization;
 using System.Net;
 using System.Xml;
 using AlvaDor.Schema.Client.Lists2003;
@@ -526,8 +527,8 @@ namespace AlvaDor.Schema.Client
                 col.IsSearchHidden = col.IsIndexHidden;
                 col.IsViewHidden = col.IsIndexHidden;
                 col.MaximumLength = int.Parse(XmlHelper.GetAttributeValue(colElem, "MaxLength", "0"));
-                col.MaximumValue = double.Parse(XmlHelper.GetAttributeValue(colElem, "Max", "0"));
-                col.MinimumValue = double.Parse(XmlHelper.GetAttributeValue(colElem, "Min", "0"));
+                col.MaximumValue = double.Parse(XmlHelper.GetAttributeValue(colElem, "Max", "0"), CultureInfo.InvariantCulture);
+                col.MinimumValue = double.Parse(XmlHelper.GetAttributeValue(colElem, "Min", "0"), CultureInfo.InvariantCulture);
                 col.NumberOfLines = int.Parse(XmlHelper.GetAttributeValue(colElem, "NumLines", "0"));
                 col.ColumnDataType = XmlHelper.GetAttributeValue(colElem, "Type", "Text");
                 col.DisplayFormat = XmlHelper.GetAttributeValue(colElem, "Format", string.Empty);

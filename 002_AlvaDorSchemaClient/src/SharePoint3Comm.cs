@@ -1,5 +1,6 @@
 using System;
 using System.Collections.Generic;
+using System.Globalization;
 using System.Xml;
 
 namespace AlvaDor.Schema.Client
@@ -343,10 +344,9 @@ namespace AlvaDor.Schema.Client
                     libId = libNode.Attributes.GetNamedItem("ID").Value;
                     useVersions = bool.Parse(libNode.Attributes.GetNamedItem("EnableVersioning").Value);
                     repSchemaVersion = libNode.Attributes.GetNamedItem("Version").Value;
-                    // The library's full field set is read once and shared by all its content
-                    // types, which then keep only the fields they reference.
+                    // The library's full field set is read once; each content type gets its own
+                    // column objects from it and keeps only the fields it references.
                     xnList = spList.GetList(libName);
-                    allLibColumns = GetLibraryColumns(xnList);
                     xnCTs = spList.GetListContentTypes(libName, null);
                     foreach (XmlNode ctNode in xnCTs.ChildNodes)
                     {
@@ -356,9 +356,8 @@ namespace AlvaDor.Schema.Client
                         {
                             continue;
                         }
-                        // A content type whose columns cannot be filtered still yields a class,
-                        // with null Columns, and the loop in GetContentTypeDocumentClass then
-                        // throws.
+                        // A content type whose columns cannot be filtered yields no class.
+                        allLibColumns = GetLibraryColumns(xnList);
                         dc = GetContentTypeDocumentClass(ref spList, libName, serverTemplate, allowFolders, libId, repSchemaVersion, useVersions, allLibColumns, ctNode);
                         if (dc != null)
                         {
@@ -396,6 +395,7 @@ namespace AlvaDor.Schema.Client
             dc.SiteUrl = this.RootUrl;
             dc.ServerTemplate = serverTemplate;
             dc.Columns = FilterColumns(libraryColumns, libName, subNode.Attributes.GetNamedItem("ID").Value, ref spList);
+            if (dc.Columns == null) return null;
             description = XmlHelper.GetAttributeValue((XmlElement)subNode, "Description", string.Empty);
             dc.Description = description;
             dc.DisplayName = dc.LibraryName + " (" + dc.ContentType + ")";
@@ -407,8 +407,7 @@ namespace AlvaDor.Schema.Client
             dc.AlternateRequirements = null;
             dc.LastUpdate = System.DateTime.Now;
             dc.Mnemonic = string.Empty;
-            // Column objects are shared between content types of one library, so each pass
-            // overwrites the class name set by the previous content type.
+            // The column objects are this content type's own, so each takes this class's name.
             foreach (ColumnBase cb in dc.Columns)
             {
                 cb.DocumentClassName = dc.DocumentClassName;
@@ -510,8 +509,8 @@ namespace AlvaDor.Schema.Client
                 cBase.IsSearchHidden = cBase.IsIndexHidden;
                 cBase.IsViewHidden = cBase.IsIndexHidden;
                 cBase.MaximumLength = int.Parse(XmlHelper.GetAttributeValue(colElem, "MaxLength", "0"));
-                cBase.MaximumValue = double.Parse(XmlHelper.GetAttributeValue(colElem, "Max", "0"));
-                cBase.MinimumValue = double.Parse(XmlHelper.GetAttributeValue(colElem, "Min", "0"));
+                cBase.MaximumValue = double.Parse(XmlHelper.GetAttributeValue(colElem, "Max", "0"), CultureInfo.InvariantCulture);
+                cBase.MinimumValue = double.Parse(XmlHelper.GetAttributeValue(colElem, "Min", "0"), CultureInfo.InvariantCulture);
                 cBase.NumberOfLines = int.Parse(XmlHelper.GetAttributeValue(colElem, "NumLines", "0"));
                 cBase.ColumnDataType = XmlHelper.GetAttributeValue(colElem, "Type", "Text");
                 cBase.DisplayFormat = XmlHelper.GetAttributeValue(colElem, "Format", string.Empty);

@@ -36,9 +36,10 @@ namespace AlvaDor.Schema.Client
             List<DocumentClassBase> classes = new List<DocumentClassBase>();
             try
             {
-                // GetSPWeb returns null on failure; the null reference from web.Lists is caught
+                // GetSPWeb returns null on failure; the null reference from web.Site is caught
                 // below, so the method returns null with _errMessage set.
                 using (SPWeb web = GetSPWeb())
+                using (web.Site)
                 {
                     foreach (SPList list in web.Lists)
                     {
@@ -73,6 +74,7 @@ namespace AlvaDor.Schema.Client
             try
             {
                 using (SPWeb web = GetSPWeb())
+                using (web.Site)
                 {
                     // The cast throws if the list exists but is not a document library; the catch
                     // turns that into null.
@@ -82,7 +84,8 @@ namespace AlvaDor.Schema.Client
                     else
                     {
                         SPContentType docClass = lib.ContentTypes[contentType];
-                        classes.AddRange(GetDocumentClassesFromLibrary(lib, docClass));
+                        if (docClass != null)
+                            classes.AddRange(GetDocumentClassesFromLibrary(lib, docClass));
                     }
                 }
 
@@ -116,6 +119,7 @@ namespace AlvaDor.Schema.Client
             try
             {
                 using (SPWeb web = GetSPWeb())
+                using (web.Site)
                 {
                     // Indexing Lists[0] throws on a site with no lists, so an empty site reports
                     // as unavailable. timeOut is not used.
@@ -133,6 +137,7 @@ namespace AlvaDor.Schema.Client
             try
             {
                 using (SPWeb web = GetSPWeb())
+                using (web.Site)
                 {
                     return (web.Lists != null) && (web.Lists[0] != null);
                 }
@@ -153,13 +158,15 @@ namespace AlvaDor.Schema.Client
             try
             {
                 using (SPWeb web = GetSPWeb())
+                using (web.Site)
                 {
-                    // Only the first cached class is compared; the loop returns on its first pass,
-                    // so changes to any other library are not seen.
+                    // Every cached class is compared; the first one whose library changed ends the
+                    // check.
                     foreach (DocumentClassBase dc in docClasses)
                     {
                         SPDocumentLibrary lib = (SPDocumentLibrary)web.Lists[dc.LibraryName];
-                        return dc.RepositorySchemaVersion != lib.Version.ToString();
+                        if (dc.RepositorySchemaVersion != lib.Version.ToString())
+                            return true;
                     }
                     return false;
                 }
@@ -176,7 +183,7 @@ namespace AlvaDor.Schema.Client
 
         #region Helpers
         /// <summary>
-        /// Gets SPWeb instance from the root url
+        /// Gets SPWeb instance from the root url; the caller disposes the web and its Site
         /// </summary>
         /// <returns></returns>
         private SPWeb GetSPWeb()
@@ -196,13 +203,9 @@ namespace AlvaDor.Schema.Client
             catch (Exception ex)
             {
                 _errMessage = ex.Message;
-                return null;
-            }
-            finally
-            {
-                // The site is disposed before the caller uses the returned web.
                 if (site != null)
                     site.Dispose();
+                return null;
             }
         }
 

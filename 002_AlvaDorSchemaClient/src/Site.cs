@@ -104,7 +104,8 @@ namespace AlvaDor.Schema.Client
 				CommunicatorBase comm = this.GetCommunicator();
 				if (comm is CacheCommunicatorBase)
 				{
-					this._type = ((CacheCommunicatorBase)comm).SchemaSource;
+					if (!this._isUserSiteType)
+						this._type = ((CacheCommunicatorBase)comm).SchemaSource;
 					comm = this.GetCommunicator(this._type);
 				}
 
@@ -127,7 +128,8 @@ namespace AlvaDor.Schema.Client
 				CommunicatorBase comm = this.GetCommunicator();
 				if (comm is CacheCommunicatorBase)
 				{
-					this._type = ((CacheCommunicatorBase)comm).SchemaSource;
+					if (!this._isUserSiteType)
+						this._type = ((CacheCommunicatorBase)comm).SchemaSource;
 					comm = this.GetCommunicator(this._type);
 				}
 
@@ -751,7 +753,7 @@ namespace AlvaDor.Schema.Client
 			{
 				fileSystemComm = new FileSystemCacheComm(this._url, this._creds);
 			}
-			if (fileSystemComm.IsSourceAvailable(0))
+			if (fileSystemComm.IsSourceAvailable(0) && !this._isUserSiteType)
 			{
 				this._type = fileSystemComm.SchemaSource;
 			}

@@ -34,6 +34,10 @@ namespace AlvaDor.Schema.Client.Tests
             Assert.Equal(2, again.GetCachedDocumentClasses().Count);
             Assert.True(again.IsValidCredentials());
             Assert.Equal(SiteType.SharePoint2007, again.SiteSchemaType);
+            // A site type the caller chose stays, whatever kind of source the cache came from.
+            Site typed = new Site(url, SiteType.SharePoint2007ObjectModel);
+            typed.GetDocumentClasses(false);
+            Assert.Equal(SiteType.SharePoint2007ObjectModel, typed.SiteSchemaType);
             Assert.True(again.DeleteCachedSchema());
             Assert.Null(new Site(url).GetCachedDocumentClasses());
         }

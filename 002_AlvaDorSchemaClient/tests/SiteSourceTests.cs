@@ -1,6 +1,8 @@
 using System;
 using System.Collections.Generic;
+using System.Globalization;
 using System.Linq;
+using System.Threading;
 using Xunit;
 using static AlvaDor.Schema.Client.Tests.Sites;
 
@@ -43,11 +45,30 @@ namespace AlvaDor.Schema.Client.Tests
         public void ReadsEveryKindOfSource()
         {
             Assert.Equal(new[] { "Invoices", "Letters", "Contracts" }, Names(new Site(Url("global")).GetDocumentClasses()));
-            Assert.Equal(new[] { "Documents_|_Document", "Documents_|_Invoice" }, Names(new Site(Url("sp2007")).GetDocumentClasses()));
+            List<DocumentClassBase> sp2007 = new Site(Url("sp2007")).GetDocumentClasses();
+            Assert.Equal(new[] { "Documents_|_Document", "Documents_|_Invoice" }, Names(sp2007));
+            // Each class has columns of its own, though the library's content types share fields.
+            Assert.Equal("Documents_|_Document", sp2007[0].Columns[0].DocumentClassName);
             List<DocumentClassBase> old = new Site(Url("sp2003")).GetDocumentClasses();
             Assert.Equal(new[] { "Shared Documents" }, Names(old));
-            Assert.Equal(new[] { "Title", "Pages", "Signed" }, old[0].Columns.Select(c => c.Name).ToArray());
+            Assert.Equal(new[] { "Title", "Pages", "Signed", "Weight" }, old[0].Columns.Select(c => c.Name).ToArray());
             Assert.Equal("0", old[0].Columns[2].DefaultValue);
+        }
+
+        [Fact]
+        public void NumberBoundsReadTheSameUnderACommaCulture()
+        {
+            CultureInfo before = Thread.CurrentThread.CurrentCulture;
+            Thread.CurrentThread.CurrentCulture = new CultureInfo("de-DE");
+            try
+            {
+                Assert.Equal(99.99, new Site(Url("sp2007")).GetDocumentClasses()[1].Columns.First(c => c.Name == "Amount").MaximumValue);
+                Assert.Equal(0.5, new Site(Url("sp2003")).GetDocumentClasses()[0].Columns.First(c => c.Name == "Weight").MinimumValue);
+            }
+            finally
+            {
+                Thread.CurrentThread.CurrentCulture = before;
+            }
         }
 
         [Fact]
@@ -61,11 +82,12 @@ namespace AlvaDor.Schema.Client.Tests
             Assert.Equal("4", invoice.RepositorySchemaVersion);
             ColumnBase amount = invoice.Columns.First(c => c.Name == "Amount");
             Assert.Equal(2, amount.DecimalPlaces);
-            Assert.Equal(100, amount.MaximumValue);
+            Assert.Equal(99.99, amount.MaximumValue);
             Assert.Equal("RadioButtons", invoice.Columns.First(c => c.Name == "Status").DisplayFormat);
             Assert.Equal(new[] { "Urgent", "Paper" }, invoice.Columns.First(c => c.Name == "Tags").Choices);
             Assert.Equal("Due Date", invoice.Columns.First(c => c.Name == "Due Date").DisplayName);
             Assert.Equal("Documents_|_Invoice", site.GetDocumentClassByName("Documents_|_Invoice").DocumentClassName);
+            Assert.Null(new Site(Url("sp2007"), SiteType.SharePoint2007ObjectModel).GetDocumentClassByName("Documents_|_Memo"));
         }
 
         [Fact]
@@ -120,7 +142,7 @@ namespace AlvaDor.Schema.Client.Tests
                 Site site = new Site(Url(source.Item1), source.Item2);
                 List<DocumentClassBase> classes = site.GetDocumentClasses(false);
                 Assert.False(site.CheckForUpdates(classes), source.Item2.ToString());
-                classes[0].RepositorySchemaVersion = "0";
+                classes[classes.Count - 1].RepositorySchemaVersion = "0";
                 Assert.True(site.CheckForUpdates(classes), source.Item2.ToString());
                 Assert.True(site.CheckForUpdates(new List<DocumentClassBase>()));
             }

@@ -37,7 +37,7 @@ namespace Microsoft.SharePoint
         {
             XmlDocument doc = new XmlDocument();
             doc.Load(Path.Combine(_folder, "lists.xml"));
-            return new SPWeb(doc.DocumentElement);
+            return new SPWeb(doc.DocumentElement, this);
         }
 
         public void Dispose() { }
@@ -45,8 +45,9 @@ namespace Microsoft.SharePoint
 
     public class SPWeb : IDisposable
     {
-        internal SPWeb(XmlElement lists) { Lists = new SPListCollection(lists); }
+        internal SPWeb(XmlElement lists, SPSite site) { Lists = new SPListCollection(lists); Site = site; }
         public SPListCollection Lists { get; private set; }
+        public SPSite Site { get; private set; }
         public void Dispose() { }
     }
 
