@@ -38,8 +38,10 @@ namespace AlvaDor.Schema.WinControls
         protected override void GenerateDataControl(bool isImagingSite)
         {
             CheckBox chk = new CheckBox();
-            // A column default of "1" or "yes" in any case starts the box checked.
-            if (_col.DefaultValue == "1" || _col.DefaultValue.ToUpper() == "YES")
+            // A column default of "1", "yes" or "true" in any case starts the box checked, as the
+            // Value setter reads them. A null default leaves it unchecked.
+            string def = _col.DefaultValue == null ? string.Empty : _col.DefaultValue.ToUpper();
+            if (def == "1" || def == "YES" || def == "TRUE")
                 chk.Checked = true;
             else
                 chk.Checked = false;

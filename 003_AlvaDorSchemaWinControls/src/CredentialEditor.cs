@@ -25,6 +25,7 @@ namespace AlvaDor.Schema.WinControls
                         dialog.Credentials = Encryption.DecryptCredentials(cred);
                 }
                 dialog.ShowDialog();
+                dialog.Dispose();
                 // A null result from the dialog keeps the incoming value unchanged.
                 if(dialog.Credentials != null)
                     return Encryption.EncryptCredentials(dialog.Credentials);
@@ -32,7 +33,8 @@ namespace AlvaDor.Schema.WinControls
                 return ret;
             }
             catch
-            {   return Encryption.EncryptCredentials(CredentialCache.DefaultNetworkCredentials);
+            {   // A failure keeps the configured credential.
+                return value;
             }
 
         }

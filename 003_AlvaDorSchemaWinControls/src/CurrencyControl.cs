@@ -39,9 +39,11 @@ namespace AlvaDor.Schema.WinControls
                 }
                 string formattedNumberString = String.Format("f{0}", decPlaces);
                 // These styles accept "$1,234.50" in en-US but not a leading minus sign, so "-5"
-                // falls back to the default. The default is parsed as a plain number. If it also
+                // falls back to the default. The current culture, the form the text below is
+                // written in, is tried first. The default is parsed as a plain number. If it also
                 // fails, the value is zero.
-                if (!decimal.TryParse(value, NumberStyles.AllowLeadingWhite | NumberStyles.AllowTrailingWhite | NumberStyles.AllowDecimalPoint | NumberStyles.AllowThousands | NumberStyles.AllowCurrencySymbol, new System.Globalization.CultureInfo("en-US"), out nResult))
+                NumberStyles styles = NumberStyles.AllowLeadingWhite | NumberStyles.AllowTrailingWhite | NumberStyles.AllowDecimalPoint | NumberStyles.AllowThousands | NumberStyles.AllowCurrencySymbol;
+                if (!decimal.TryParse(value, styles, CultureInfo.CurrentCulture, out nResult) && !decimal.TryParse(value, styles, new System.Globalization.CultureInfo("en-US"), out nResult))
                 {
                     // Currency column type. 
                     // If value is not currency, attempt to set it to the default value
@@ -52,7 +54,7 @@ namespace AlvaDor.Schema.WinControls
                 // unchanged. Equal limits turn range checking off.
                 if (_col.MinimumValue.ToString() != _col.MaximumValue.ToString())
                 {
-                    if ((nResult >= Decimal.Parse(_col.MinimumValue.ToString())) && (nResult <= Decimal.Parse(_col.MaximumValue.ToString())))
+                    if ((nResult >= Decimal.Parse(_col.MinimumValue.ToString(), NumberStyles.Float)) && (nResult <= Decimal.Parse(_col.MaximumValue.ToString(), NumberStyles.Float)))
                     {
                         DataControl.Text = nResult.ToString(formattedNumberString);
                     }

@@ -108,15 +108,14 @@ namespace AlvaDor.Schema.WinControls
             _dtp.Anchor = (AnchorStyles)(AnchorStyles.Top | AnchorStyles.Left |
                 AnchorStyles.Right);
             _dtp.Format = DateTimePickerFormat.Short;
-            // The marker matches in any letter case. DefaultValue must not be null, or ToUpper
-            // throws.
-            if (_col.DefaultValue.ToUpper() == "[TODAY]")
+            // The marker matches in any letter case. A null DefaultValue counts as no default.
+            if (_col.DefaultValue != null && _col.DefaultValue.ToUpper() == "[TODAY]")
             {
                 _dtp.Value = DateTime.Now;
             }
             else if (Microsoft.VisualBasic.Information.IsDate(_col.DefaultValue))
             {
-                _dtp.Value = DateTime.Parse(_col.DefaultValue).ToUniversalTime();
+                _dtp.Value = DateTime.Parse(_col.DefaultValue);
             }
             else
             {

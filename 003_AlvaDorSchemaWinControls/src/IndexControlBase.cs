@@ -291,10 +291,9 @@ namespace AlvaDor.Schema.WinControls
                 {
                     
                     double tester1 = Column.MinimumValue;
-                    // The doubles are round-tripped through strings, so a value that does not
-                    // parse as a decimal throws here.
-                    min = decimal.Parse(tester1.ToString());
-                    max = decimal.Parse(Column.MaximumValue.ToString());
+                    // The doubles are round-tripped through strings, exponent form included.
+                    min = decimal.Parse(tester1.ToString(), System.Globalization.NumberStyles.Float);
+                    max = decimal.Parse(Column.MaximumValue.ToString(), System.Globalization.NumberStyles.Float);
                 }
 
                 string errorMsg = string.Format(ResourceHelper.GetString("RangeError"), min, max);

@@ -197,7 +197,7 @@ namespace AlvaDor.Schema.WinControls
 
                 // The default is matched to a choice ignoring case, unlike the case-sensitive
                 // matching in SetMultiChoiceValue.
-                if (_col.DefaultValue.ToUpper() == choice.ToUpper())
+                if (_col.DefaultValue != null && _col.DefaultValue.ToUpper() == choice.ToUpper())
                 {
                     chk.Checked = true;
                 }

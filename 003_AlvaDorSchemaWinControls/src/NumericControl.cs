@@ -40,10 +40,10 @@ namespace AlvaDor.Schema.WinControls
                 // Fixed-point format: with two places, 1234.5 becomes "1234.50".
                 string formattedNumberString = String.Format("f{0}", decPlaces);
 
-                // Input is always parsed as en-US, so "1,234.5" reads as 1234.5. The text written
-                // below is formatted in the current culture. If the default also fails to parse,
-                // the value is zero.
-                if (!decimal.TryParse(value, NumberStyles.Number, new System.Globalization.CultureInfo("en-US"), out nResult))
+                // Input is parsed in the current culture, the form the text below is written in,
+                // and else as en-US, so "1,234.5" reads as 1234.5. The default is en-US. If it also
+                // fails to parse, the value is zero.
+                if (!decimal.TryParse(value, NumberStyles.Number, CultureInfo.CurrentCulture, out nResult) && !decimal.TryParse(value, NumberStyles.Number, new System.Globalization.CultureInfo("en-US"), out nResult))
                 {
                     // If value is not numeric, attempt to set it to the default value
                     decimal.TryParse(_col.DefaultValue, NumberStyles.Number, new System.Globalization.CultureInfo("en-US"), out nResult);
@@ -55,7 +55,7 @@ namespace AlvaDor.Schema.WinControls
                 {
                     // When the limits differ, an out-of-range value leaves the box's previous text
                     // unchanged.
-                    if ((nResult >= Decimal.Parse(_col.MinimumValue.ToString())) && (nResult <= Decimal.Parse(_col.MaximumValue.ToString())))
+                    if ((nResult >= Decimal.Parse(_col.MinimumValue.ToString(), NumberStyles.Float)) && (nResult <= Decimal.Parse(_col.MaximumValue.ToString(), NumberStyles.Float)))
                     {
                         DataControl.Text = nResult.ToString(formattedNumberString);
                     }

@@ -1,4 +1,5 @@
 using System;
+using System.Globalization;
 using System.Windows.Forms;
 using AlvaDor.Schema.Client;
 using Xunit;
@@ -18,6 +19,21 @@ namespace AlvaDor.Schema.WinControls.Tests
         internal static ColumnBase Column(string type, bool required = false, string defaultValue = "")
         {
             return new ColumnBase { Name = type + "Field", IndexLabel = type, ColumnDataType = type, IsRequired = required, DefaultValue = defaultValue, DecimalPlaces = -1 };
+        }
+
+        /// <summary>Runs a step under the named culture.</summary>
+        internal static void InCulture(string name, Action step)
+        {
+            CultureInfo before = System.Threading.Thread.CurrentThread.CurrentCulture;
+            System.Threading.Thread.CurrentThread.CurrentCulture = new CultureInfo(name);
+            try
+            {
+                step();
+            }
+            finally
+            {
+                System.Threading.Thread.CurrentThread.CurrentCulture = before;
+            }
         }
 
         /// <summary>Runs a modal step: when the dialog opens, act on it from its own message loop.</summary>

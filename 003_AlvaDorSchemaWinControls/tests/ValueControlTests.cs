@@ -14,6 +14,8 @@ namespace AlvaDor.Schema.WinControls.Tests
         public void BooleanStartsFromTheDefaultAndReadsTrueYesAndOne()
         {
             Assert.Equal("true", new BooleanControl(Offline, Class, Column("Boolean", false, "YES")).Value);
+            Assert.Equal("true", new BooleanControl(Offline, Class, Column("Boolean", false, "true")).Value);
+            Assert.Equal("false", new BooleanControl(Offline, Class, Column("Boolean", false, null)).Value);
             BooleanControl control = new BooleanControl(Offline, Class, Column("Boolean", false, "0"));
             Assert.Equal("false", control.Value);
             foreach (string yes in new[] { "TRUE", "yes", "1" })
@@ -46,6 +48,14 @@ namespace AlvaDor.Schema.WinControls.Tests
             Assert.Equal("3.25000", control.Value);
             control.Value = "";
             Assert.Equal("", control.Value);
+            // Under a comma culture the text read back sets the same number again.
+            col.DecimalPlaces = 2;
+            InCulture("de-DE", () =>
+            {
+                control.Value = "3,5";
+                control.Value = control.Value;
+                Assert.Equal("3,50", control.Value);
+            });
         }
 
         [Fact]
@@ -73,6 +83,10 @@ namespace AlvaDor.Schema.WinControls.Tests
             Assert.True(control.ValidateControl());
             control.DataControl.Text = "";
             Assert.True(control.ValidateControl());
+            // Limits that print in exponent form are still read.
+            col.MaximumValue = 1e20;
+            control.DataControl.Text = "5";
+            Assert.True(control.ValidateControl());
         }
 
         [Fact]
@@ -92,6 +106,12 @@ namespace AlvaDor.Schema.WinControls.Tests
             Assert.True(control.ValidateControl());
             control.DataControl.Text = "6000";
             Assert.False(control.ValidateControl());
+            InCulture("de-DE", () =>
+            {
+                control.Value = "1234,5";
+                control.Value = control.Value;
+                Assert.Equal("1234,50", control.Value);
+            });
         }
 
         [Fact]
@@ -99,8 +119,21 @@ namespace AlvaDor.Schema.WinControls.Tests
         {
             DateControl today = new DateControl(Offline, Class, Column("DateTime", false, "[today]"));
             Assert.Equal(DateTime.Today.ToString("s"), today.Value);
-            DateControl dated = new DateControl(Offline, Class, Column("DateTime", false, "2024-03-05"));
-            Assert.Equal(DateTime.Parse("2024-03-05").ToUniversalTime().Date.ToString("s"), dated.Value);
+            // A plain date default is that day, also in a zone ahead of universal time.
+            string zone = Environment.GetEnvironmentVariable("TZ");
+            Environment.SetEnvironmentVariable("TZ", "Asia/Tokyo");
+            TimeZoneInfo.ClearCachedData();
+            DateControl dated;
+            try
+            {
+                dated = new DateControl(Offline, Class, Column("DateTime", false, "2024-03-05"));
+            }
+            finally
+            {
+                Environment.SetEnvironmentVariable("TZ", zone);
+                TimeZoneInfo.ClearCachedData();
+            }
+            Assert.Equal("2024-03-05T00:00:00", dated.Value);
             dated.Value = "2024-07-01 13:45";
             Assert.Equal("2024-07-01T00:00:00", dated.Value);
 
@@ -117,7 +150,8 @@ namespace AlvaDor.Schema.WinControls.Tests
             DateControl required = new DateControl(Offline, Class, Column("DateTime", true, "2024-03-05"));
             Assert.Empty(required.DataControl.Controls.OfType<CheckBox>());
             required.Value = "not a date";
-            Assert.Equal(DateTime.Parse("2024-03-05").ToUniversalTime().Date.ToString("s"), required.Value);
+            Assert.Equal("2024-03-05T00:00:00", required.Value);
+            Assert.Equal("", new DateControl(Offline, Class, Column("DateTime", false, null)).Value);
         }
 
         [Fact]
@@ -139,6 +173,8 @@ namespace AlvaDor.Schema.WinControls.Tests
             Assert.Equal("", control.Value);
             control.Value = "";
             Assert.Equal("", control.Value);
+            col.DefaultValue = null;
+            Assert.Equal("", new MultiChoiceControl(Offline, Class, col).Value);
         }
 
         [Fact]
