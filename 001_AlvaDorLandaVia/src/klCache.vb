@@ -285,8 +285,9 @@ Imports System.Windows.Forms
 			Array.Sort(batchDirs)
 			For Each dir As String In batchDirs
 				' Only the batch's own folder, with or without a phase, matches.
-				If System.IO.Path.GetFileName(dir) = batchName Or System.IO.Path.GetFileName(dir).StartsWith(batchName & ".") Then
-					BatchesDirectory = System.IO.Path.GetFileName(dir)
+				Dim folder As String = System.IO.Path.GetFileName(dir)
+				If folder = batchName Or folder.StartsWith(batchName & ".") Then
+					BatchesDirectory = folder
 					Exit For
 				End If
 			Next
