@@ -92,11 +92,11 @@ Imports AlvaDor.LandaVia.klCache
 
 	Default Public Property [Setting](ByVal section As String, ByVal key As String) As String
 		Get
-			' Values longer than the 10000-character buffer come back cut short. A missing key
+			' Values longer than the MAX_SIZE-character buffer come back cut short. A missing key
 			' reads as an empty string.
-			Dim strVal As New StringBuilder(10000)
+			Dim strVal As New StringBuilder(MAX_SIZE)
 			Dim strDefault As String = ""
-			GetPrivateProfileString(section, key, strDefault, strVal, 10000, mINIFile)
+			GetPrivateProfileString(section, key, strDefault, strVal, MAX_SIZE, mINIFile)
 			Return Trim(strVal.ToString)
 		End Get
 		Set(ByVal value As String)
@@ -172,9 +172,7 @@ Imports AlvaDor.LandaVia.klCache
 		End If
 	End Sub
 	Public Function CreateDocument() As klDocument
-		Dim docName As String = "Document "
-
-		docName = GetNextDocName()
+		Dim docName As String = GetNextDocName()
 		Dim newDoc As New klDocument(docName, Me, mCacheType)
 		newDoc.CacheType = mCacheType
 		' The document name is the collection key, so a duplicate name throws.
@@ -342,12 +340,12 @@ Imports AlvaDor.LandaVia.klCache
 			Dim files() As String = GetFiles(mFullName, "Document*.ini")
 			Array.Sort(files)
 			Dim s As String
-			Dim tmp As String
+			Dim docName As String
 			Dim doc As klDocument
 			If (Not IsNothing(files)) Then
 				For Each s In files
-					tmp = System.IO.Path.GetFileNameWithoutExtension(s)
-					doc = New klDocument(tmp, Me, mCacheType)
+					docName = System.IO.Path.GetFileNameWithoutExtension(s)
+					doc = New klDocument(docName, Me, mCacheType)
 					mDocs.Add(doc, doc.Name)
 				Next
 			End If
@@ -360,18 +358,18 @@ Imports AlvaDor.LandaVia.klCache
 			' Folders are sorted by their number, padded to six digits, so "Document 10" comes
 			' after "Document 9". A number that appears twice makes SortedList.Add throw.
 			Dim xRef As New SortedList
-			Dim batch As String
+			Dim docDir As String
 			Dim docName As String
 			Dim key As String
 			Dim n As Integer
 			' Build the document collection with directory order
-			For Each batch In dirNames
-				docName = System.IO.Path.GetFileName(batch)
+			For Each docDir In dirNames
+				docName = System.IO.Path.GetFileName(docDir)
 				key = docName.Substring(docName.IndexOf(" ") + 1).Trim
 				n = CInt(key)
 				Dim doc As New klDocument(docName, Me, CacheStyle.Flexible)
 				loadOrder.Add(doc, doc.Name)
-				xRef.Add(CStr(n.ToString.PadLeft(6, CChar("0"))), doc.Name)
+				xRef.Add(n.ToString.PadLeft(6, CChar("0")), doc.Name)
 			Next
 			' Now sort them
 			For Each key In xRef.Keys

@@ -38,9 +38,9 @@ Imports System.Windows.Forms
 #Region "Default Property"
 	Default Public Property [Setting](ByVal section As String, ByVal key As String) As String
 		Get
-			Dim strVal As New StringBuilder(10000)
+			Dim strVal As New StringBuilder(MAX_SIZE)
 			Dim strDefault As String = ""
-			GetPrivateProfileString(section, key, strDefault, strVal, 10000, repINIFile)
+			GetPrivateProfileString(section, key, strDefault, strVal, MAX_SIZE, repINIFile)
 			Return Trim(strVal.ToString)
 		End Get
 		Set(ByVal Value As String)
@@ -167,8 +167,8 @@ Imports System.Windows.Forms
 
 				' Position is set from the five digits before the scanner ID of a generated name,
 				' and from the last five characters of a given one. For example, "X00042" gives 42.
-				Dim counter As String = Right$(bName, 5)
-				If bName <> name Then counter = Mid$(bName, 9, 5)
+				Dim counter As String = Right$(bName, BATCH_WIDTH)
+				If bName <> name Then counter = Mid$(bName, 9, BATCH_WIDTH)
 				If IsNumeric(counter) Then batch.Position = CLng(counter)
 				' A name already in the collection throws here, and the call returns Nothing.
 				mBatches.Add(batch, batch.Name)
@@ -207,12 +207,12 @@ Imports System.Windows.Forms
 		Array.Sort(dirNames)
 		Dim batch As klBatch
 		Dim dir, batchName, dirPhase As String
-		Dim tmp As Long = 0
+		Dim examined As Long = 0
 
 		For Each dir In dirNames
 			' count limits how many folders are examined, not how many batches are returned.
 			' Skipped folders also count toward it.
-			If count > 0 And tmp = count Then Exit For
+			If count > 0 And examined = count Then Exit For
 			dirPhase = ""
 			If docType = "*" Then
 				batchName = System.IO.Path.GetFileName(dir)
@@ -258,7 +258,7 @@ Imports System.Windows.Forms
 					End If
 				End If
 			End If
-			tmp += 1
+			examined += 1
 		Next
 
 		If dialog Then
@@ -325,14 +325,14 @@ Imports System.Windows.Forms
 		dtToday.Append(Now.Month.ToString.PadLeft(2, CChar("0")))
 		dtToday.Append(Now.Day.ToString.PadLeft(2, CChar("0")))
 
-		GetPrivateProfileString("Batch", "LastDate", "01/01/0001", val, 10000, repINIFile)
+		GetPrivateProfileString("Batch", "LastDate", "01/01/0001", val, MAX_SIZE, repINIFile)
 		Dim lngDayDocs As Long
 		If IsDate(val.ToString.Trim) Then
 			' The counter continues only when LastDate is today. A missing or unparsable date
 			' starts it at 1. LastDate is written with ToShortDateString and read back with
 			' IsDate and CDate, both using the current culture.
 			If DateDiff(DateInterval.Day, CDate(val.ToString.Trim), Now) = 0 Then
-				GetPrivateProfileString("Batch", "Day", "1", val, 10000, repINIFile)
+				GetPrivateProfileString("Batch", "Day", "1", val, MAX_SIZE, repINIFile)
 				lngDayDocs = CLng(val.ToString) + 1
 			Else
 				lngDayDocs = 1
@@ -345,7 +345,7 @@ Imports System.Windows.Forms
 		' number.
 		UpdateRepository(lngDayDocs)
 
-		dtToday.Append(lngDayDocs.ToString.PadLeft(5, CChar("0")))
+		dtToday.Append(lngDayDocs.ToString.PadLeft(BATCH_WIDTH, CChar("0")))
 		dtToday.Append(mScannerID)
 		Return dtToday.ToString
 	End Function

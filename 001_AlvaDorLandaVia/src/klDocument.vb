@@ -123,54 +123,54 @@ Public Class klDocument : Implements IDisposable
     Public Function CreatePage() As klPage
 
         Dim PageName As String
-        Dim Pages() As String
+        Dim pageFiles() As String
 
         ' After Dispose, mPages is Nothing, so it is rebuilt here before the new page is added
         ' to it.
         If IsNothing(mPages) Then GetPages()
         If IsNothing(mPages) Then mPages = New Collection
 
-        Dim mLast As Integer
+        Dim lastNum As Integer
         Dim oPage As klPage
         Dim pn As Integer
 
-        If mCacheType = CacheStyle.HighSpeed Then
+        If mCacheType = klCache.CacheStyle.HighSpeed Then
 
             ' Takes the last file in the listing and adds one to the number after its first
             ' underscore. For example, "Doc 3_00007.tif" gives 8.
-            Pages = Directory.GetFiles(mFullName, mName & "*" & mExtension)
-            Array.Sort(Pages)
-            If Not IsNothing(Pages) Then
+            pageFiles = Directory.GetFiles(mFullName, mName & "*" & mExtension)
+            Array.Sort(pageFiles)
+            If Not IsNothing(pageFiles) Then
 
-                If Pages.Length > 0 Then
+                If pageFiles.Length > 0 Then
 
-                    PageName = Pages(Pages.Length - 1)
+                    PageName = pageFiles(pageFiles.Length - 1)
 
                     PageName = System.IO.Path.GetFileNameWithoutExtension(PageName)
-                    mLast = CType(PageName.Substring(PageName.IndexOf("_") + 1), Integer) + 1
+                    lastNum = CType(PageName.Substring(PageName.IndexOf("_") + 1), Integer) + 1
 
                 Else
 
-                    mLast = 1
+                    lastNum = 1
 
                 End If
 
             Else
 
-                mLast = 1
+                lastNum = 1
 
             End If
 
         Else
 
             'go through the existing pages, find the last page number.
-            Pages = Directory.GetFiles(mFullName, "Page*.*" & mExtension & "*")
-            If Not IsNothing(Pages) Then
+            pageFiles = Directory.GetFiles(mFullName, "Page*.*" & mExtension & "*")
+            If Not IsNothing(pageFiles) Then
 
-                If Pages.Length > 0 Then
+                If pageFiles.Length > 0 Then
 
                     'get the last page number
-                    For Each Page As String In Pages
+                    For Each Page As String In pageFiles
 
                         PageName = System.IO.Path.GetFileNameWithoutExtension(Page)
 
@@ -180,17 +180,17 @@ Public Class klDocument : Implements IDisposable
                             pn = CType(PageName.Substring(PageName.IndexOf(" ")), Integer)
                         End If
 
-                        If pn > mLast Then mLast = pn
+                        If pn > lastNum Then lastNum = pn
 
                     Next Page
 
                     ' The new page takes the highest existing number plus one. For example,
                     ' Page 1 and Page 4 give Page 5; gaps are never reused.
-                    mLast = mLast + 1
+                    lastNum = lastNum + 1
 
                 Else
 
-                    mLast = 1
+                    lastNum = 1
 
                 End If
 
@@ -200,7 +200,7 @@ Public Class klDocument : Implements IDisposable
 
         ' In the HighSpeed layout the page constructor creates an empty file at once, so the
         ' next scan counts this number as taken.
-        oPage = New klPage(Me, mLast, Me.mCacheType)
+        oPage = New klPage(Me, lastNum, Me.mCacheType)
 
         ' The key is the page's file name without extension. Adding a name that is already
         ' present raises an error.
@@ -214,14 +214,14 @@ Public Class klDocument : Implements IDisposable
 
         Dim PageName As String
         Try
-            If Me.mCacheType = CacheStyle.HighSpeed Then
+            If Me.mCacheType = klCache.CacheStyle.HighSpeed Then
 
                 ' Only files carrying this document's "<name>_" prefix are removed, because
                 ' other documents share the batch folder.
-                Dim Pages() As String = Directory.GetFiles(mFullName, mName & "_*")
-                If Not IsNothing(Pages) Then
+                Dim pageFiles() As String = Directory.GetFiles(mFullName, mName & "_*")
+                If Not IsNothing(pageFiles) Then
 
-                    For Each PageName In Pages
+                    For Each PageName In pageFiles
 
                         File.Delete(PageName)
 
@@ -372,20 +372,18 @@ Public Class klDocument : Implements IDisposable
         Dim pageList() As String
         Dim pageNum As Long
         Dim lowest As Long
-        Dim rn As Long
-        Dim div As String
-        Dim mpage As klPage
-        Dim holder As String
-        Dim sl As SortedList
+        Dim listingNum As Long
+        Dim sortKey As String
+        Dim page As klPage
+        Dim pageNumText As String
+        Dim sorted As SortedList
 
-        Dim pageListFinal() As Integer
-
-        Dim pages As Collection = Nothing
+        Dim keyed As Collection = Nothing
 
         ' The cached list is always discarded; the result reflects only what is on disk now.
         mPages = New Collection
 
-        If mCacheType = CacheStyle.HighSpeed Then
+        If mCacheType = klCache.CacheStyle.HighSpeed Then
 
             ' Reading Extension refreshes mExtension from the ini, and the second listing uses
             ' that value.
@@ -399,20 +397,20 @@ Public Class klDocument : Implements IDisposable
 
                     For Each PageName In pageList
 
-                        holder = System.IO.Path.GetFileNameWithoutExtension(PageName)
+                        pageNumText = System.IO.Path.GetFileNameWithoutExtension(PageName)
 
-                        If (holder.IndexOf("_") > 0) Then
+                        If (pageNumText.IndexOf("_") > 0) Then
 
                             ' Strips the document prefix to leave the page number. For
                             ' example, "Doc 3_00012" gives 12.
-                            holder = holder.Replace(mName & "_", "")
+                            pageNumText = pageNumText.Replace(mName & "_", "")
 
-                            If IsNumeric(holder) Then
+                            If IsNumeric(pageNumText) Then
 
-                                pageNum = CType(holder, Integer)
-                                mpage = New klPage(Me, CType(pageNum, Integer), Me.mCacheType)
+                                pageNum = CType(pageNumText, Integer)
+                                page = New klPage(Me, CType(pageNum, Integer), Me.mCacheType)
 
-                                mPages.Add(mpage, mpage.Name)
+                                mPages.Add(page, page.Name)
 
                             End If
 
@@ -420,9 +418,9 @@ Public Class klDocument : Implements IDisposable
 
                             ' A file without an underscore is treated as the document's only
                             ' page.
-                            mpage = New klPage(Me, 1, klCache.CacheStyle.HighSpeed, PageName)
+                            page = New klPage(Me, 1, klCache.CacheStyle.HighSpeed, PageName)
 
-                            mPages.Add(mpage, mpage.Name)
+                            mPages.Add(page, page.Name)
 
                             Exit For 'theres only one page in a high speed doc
 
@@ -445,52 +443,51 @@ Public Class klDocument : Implements IDisposable
 
                 'go get the page numbers, look for missing pages, dups, etc...
 
-                sl = New SortedList
-                ReDim Preserve pageListFinal(pageList.Length - 1)
-                pages = New Collection
+                sorted = New SortedList
+                keyed = New Collection
 
-                rn = 1
+                listingNum = 1
                 For Each PageName In pageList
 
-                    mpage = New klPage(Me, Me.mCacheType, PageName)
+                    page = New klPage(Me, Me.mCacheType, PageName)
 
                     ' The stored Position decides the order. A page without a numeric Position
                     ' falls back to its place in the file listing.
-                    If IsNumeric(mpage.Setting("General", "Position")) Then
+                    If IsNumeric(page.Setting("General", "Position")) Then
 
-                        pageNum = CType(mpage.Setting("General", "Position"), Long)
+                        pageNum = CType(page.Setting("General", "Position"), Long)
 
                     Else
-                        pageNum = rn
+                        pageNum = listingNum
                     End If
 
                     ' Zero-padding makes the string order of the sorted list match numeric
                     ' order. For example, 7 becomes "000007", which sorts before "000012".
-                    div = pageNum.ToString.PadLeft(6, CChar("0"))
+                    sortKey = pageNum.ToString.PadLeft(6, CChar("0"))
 
                     lowest = 1
 
-                    While sl.ContainsKey(div)
+                    While sorted.ContainsKey(sortKey)
 
                         If lowest = 1 Then
 
                             ' Each clash appends another "1". A second page at position 7
                             ' becomes "0000071", which sorts after "000007" and before
                             ' "000008".
-                            div = div & lowest
+                            sortKey = sortKey & lowest
 
                         Else
 
-                            div = div.Substring(0, div.Length - 2) & lowest
+                            sortKey = sortKey.Substring(0, sortKey.Length - 2) & lowest
 
                         End If
 
                     End While
 
-                    pages.Add(mpage, div)
-                    sl.Add(div, mpage.FullName)
+                    keyed.Add(page, sortKey)
+                    sorted.Add(sortKey, page.FullName)
 
-                    rn = rn + 1
+                    listingNum = listingNum + 1
 
                 Next
 
@@ -498,16 +495,16 @@ Public Class klDocument : Implements IDisposable
                 ' sort key.
                 mPages = New Collection
 
-                For Each div In sl.Keys
-                    mpage = CType(pages(div), klPage)
-                    mPages.Add(mpage, mpage.Name)
+                For Each sortKey In sorted.Keys
+                    page = CType(keyed(sortKey), klPage)
+                    mPages.Add(page, page.Name)
                 Next
 
-                pages = mPages
+                keyed = mPages
 
             End If
 
-            Return pages
+            Return keyed
 
         End If
 

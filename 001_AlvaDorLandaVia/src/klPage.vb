@@ -96,7 +96,7 @@ Public Class klPage : Implements IDisposable
     ''' </summary>
     Public Property Position() As Integer
         Get
-            If Me.mCacheType = CacheStyle.HighSpeed Then
+            If Me.mCacheType = klCache.CacheStyle.HighSpeed Then
                 Return 0
             Else
                 mPosition = Integer.Parse(Me.Setting("General", "Position"))
@@ -130,19 +130,19 @@ Public Class klPage : Implements IDisposable
     Public Function Delete() As Boolean
         Try
 
-            Dim List() As String = Nothing
+            Dim companions() As String = Nothing
 
             ' Companion files named "<page name>_*" go first. A failure on any one of them is
             ' ignored so the rest are still removed.
-            List = Directory.GetFiles(Document.FullName, Name + "_*", SearchOption.TopDirectoryOnly)
+            companions = Directory.GetFiles(Document.FullName, Name + "_*", SearchOption.TopDirectoryOnly)
 
-            If Not IsNothing(List) Then
+            If Not IsNothing(companions) Then
 
-                For Each Name As String In List
+                For Each companion As String In companions
 
                     Try
 
-                        File.Delete(Name)
+                        File.Delete(companion)
 
                     Catch
 
@@ -216,13 +216,13 @@ Public Class klPage : Implements IDisposable
 
         End If
 
-        Dim List() As String = Nothing
+        Dim companions() As String = Nothing
 
-        List = Directory.GetFiles(Document.FullName, Name + "_*", SearchOption.TopDirectoryOnly)
+        companions = Directory.GetFiles(Document.FullName, Name + "_*", SearchOption.TopDirectoryOnly)
 
-        If Not IsNothing(List) Then
+        If Not IsNothing(companions) Then
 
-            For Each fileName In List
+            For Each fileName In companions
 
                 Try
 
@@ -281,7 +281,7 @@ Public Class klPage : Implements IDisposable
 
 #End Region
 
-#Region " Methods: Order and Position \\ "
+#Region " Methods: Order and Position "
 
     ''' <summary>
     ''' Flexible layout only. The other pages are renumbered from 1 in their stored order,
@@ -361,7 +361,7 @@ Public Class klPage : Implements IDisposable
             ' The position is written only for a new ini, so a position already on disk is
             ' kept.
             If Not File.Exists(mINIFile) Then
-                Me.Position = CType(pageNum.ToString, Integer)
+                Me.Position = pageNum
             End If
 
         End If
