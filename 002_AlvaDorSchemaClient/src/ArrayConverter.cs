@@ -22,10 +22,8 @@ namespace AlvaDor.Schema.Client
             //loop through array memebrs
             foreach (T s in ar)
             {
-                //cast to base object and then specific type
-                T enumVal = (T)((object)s);
                 //add object to list
-                newList.Add(enumVal);
+                newList.Add(s);
             }
             //send it back
             return newList;

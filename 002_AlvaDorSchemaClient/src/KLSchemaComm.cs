@@ -264,7 +264,7 @@ namespace AlvaDor.Schema.Client
                     // another round trip.
                     _updatedClasses = arrConverter.ToGenericList(resp);
                 }
-                return !(resp == null);
+                return resp != null;
 
             }
             catch (Exception ex)

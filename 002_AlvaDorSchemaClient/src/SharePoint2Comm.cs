@@ -445,7 +445,7 @@ namespace AlvaDor.Schema.Client
 
             // The first child of the library node is taken to be the Fields element, and each of
             // its element children is one column. A node that still has no children throws here.
-            children = (libNode.ChildNodes[0] as XmlNode).SelectNodes("*");
+            children = libNode.ChildNodes[0].SelectNodes("*");
 
             // SelectNodes does not return null for a valid node, so this null check returns
             // nothing in practice; an empty Fields element gives an empty array.
@@ -497,7 +497,6 @@ namespace AlvaDor.Schema.Client
         {
             ColumnBase col = new ColumnBase();
             XmlElement colElem = (XmlElement)colNode;
-            string choiceString = string.Empty;
             try
             {
                 // Internal names from the server are hex-encoded (for example, spaces in column
@@ -540,8 +539,8 @@ namespace AlvaDor.Schema.Client
                 col.LookupWebId = string.Empty;
                 
                 //some types have to be handled. User and Lookup
-                if ((col.ColumnDataType.ToString().ToUpper() == "USER")
-                    || (col.ColumnDataType.ToString().ToUpper() == "LOOKUP"))
+                if ((col.ColumnDataType.ToUpper() == "USER")
+                    || (col.ColumnDataType.ToUpper() == "LOOKUP"))
                 {
                     // The List attribute is required for User and Lookup columns; if it is
                     // missing, GetNamedItem returns null, this line throws, and the column is
@@ -549,7 +548,7 @@ namespace AlvaDor.Schema.Client
                     col.LookupList = colNode.Attributes.GetNamedItem("List").Value;
                     col.LookupColumn = XmlHelper.GetAttributeValue(colElem, "ShowField", string.Empty);
                     // User columns with no ShowField fall back to showing the Title column.
-                    if (col.ColumnDataType.ToString().ToUpper() == "USER" && col.LookupColumn == string.Empty)
+                    if (col.ColumnDataType.ToUpper() == "USER" && col.LookupColumn == string.Empty)
                         col.LookupColumn += "Title";
                 }
                 else
@@ -582,11 +581,10 @@ namespace AlvaDor.Schema.Client
         {
             XmlNode choicesNode = null;
             List<string> choiceList = new List<string>();
-            string choiceString = string.Empty;
             try
             {
                 //Find the "Choices" node
-                foreach (XmlNode node in (colElem as XmlElement).ChildNodes)
+                foreach (XmlNode node in colElem.ChildNodes)
                 {
                     // The match is case-sensitive, unlike the DEFAULT lookup in GetDefaultValue.
                     if (node.Name == "CHOICES")

@@ -387,7 +387,6 @@ namespace AlvaDor.Schema.Client
         /// </summary>
         private DocumentClassBase GetContentTypeDocumentClass(ref Lists2007.Lists spList, string libName, int serverTemplate, bool allowFolders, string libId, string repSchemaVersion, bool useVersions, List<ColumnBase> libraryColumns, XmlNode subNode)
         {
-            string description = string.Empty;
             DocumentClassBase dc = new DocumentClassBase();
             dc.DocumentClassName = libName + LIBNAME_DELIM + subNode.Attributes.GetNamedItem("Name").Value;
             dc.ContentType = subNode.Attributes.GetNamedItem("Name").Value;
@@ -396,8 +395,7 @@ namespace AlvaDor.Schema.Client
             dc.ServerTemplate = serverTemplate;
             dc.Columns = FilterColumns(libraryColumns, libName, subNode.Attributes.GetNamedItem("ID").Value, ref spList);
             if (dc.Columns == null) return null;
-            description = XmlHelper.GetAttributeValue((XmlElement)subNode, "Description", string.Empty);
-            dc.Description = description;
+            dc.Description = XmlHelper.GetAttributeValue((XmlElement)subNode, "Description", string.Empty);
             dc.DisplayName = dc.LibraryName + " (" + dc.ContentType + ")";
             dc.AllowFolders = allowFolders;
             dc.LibraryId = libId;
@@ -475,8 +473,6 @@ namespace AlvaDor.Schema.Client
         {
             ColumnBase cBase = new ColumnBase();
             XmlElement colElem = (XmlElement)colNode;
-            string value = string.Empty;
-            string lookupWeb = string.Empty;
             try
             {
                 // Internal field names escape special characters as _xHHHH_ sequences, so names
@@ -515,14 +511,14 @@ namespace AlvaDor.Schema.Client
                 cBase.ColumnDataType = XmlHelper.GetAttributeValue(colElem, "Type", "Text");
                 cBase.DisplayFormat = XmlHelper.GetAttributeValue(colElem, "Format", string.Empty);
                 cBase.AllowFillIns = bool.Parse(XmlHelper.GetAttributeValue(colElem, "FillInChoice", "false"));
-                if (cBase.ColumnDataType.ToString().ToUpper() == "USER" || cBase.ColumnDataType.ToString().ToUpper() == "LOOKUP" || cBase.ColumnDataType.ToString().ToUpper() == "LOOKUPMULTI")
+                if (cBase.ColumnDataType.ToUpper() == "USER" || cBase.ColumnDataType.ToUpper() == "LOOKUP" || cBase.ColumnDataType.ToUpper() == "LOOKUPMULTI")
                 {
                     // A lookup or user field without a List attribute throws here, which drops the
                     // column.
                     cBase.LookupList = colElem.Attributes.GetNamedItem("List").Value;
                     cBase.LookupColumn = XmlHelper.GetAttributeValue(colElem, "ShowField", "");
                     // User fields with no ShowField show the Title of the user entry.
-                    if (cBase.ColumnDataType.ToString().ToUpper() == "USER" && cBase.LookupColumn == string.Empty)
+                    if (cBase.ColumnDataType.ToUpper() == "USER" && cBase.LookupColumn == string.Empty)
                     {
                         cBase.LookupColumn += "Title";
                     }
@@ -554,7 +550,6 @@ namespace AlvaDor.Schema.Client
         {
             XmlNode choiceParent = null;
             List<string> retList = new List<string>();
-            string value = string.Empty;
             try
             {
                 foreach (XmlNode node in colElem.ChildNodes)

@@ -652,7 +652,7 @@ namespace AlvaDor.Schema.Client
 				//List of datatypes that should be disabled always and not shown
 				specialCase = col.FromBaseType || col.Name.ToUpper() == "CONTENTTYPE";
 
-				switch (col.ColumnDataType.ToString().ToUpper())
+				switch (col.ColumnDataType.ToUpper())
 				{
 					case "WORKFLOWSTATUS":
 					case "TAXONOMYFIELDTYPE":
