@@ -12,8 +12,8 @@ namespace AlvaDor.Schema.WinControls
     {
         private NetworkCredential _credentials;
 
-        private Label label1;
-        private Label label2;
+        private Label lblUserName;
+        private Label lblPassword;
         private Label label3;
         private TextBox txtUserName;
         private TextBox txtPassword;
@@ -29,8 +29,8 @@ namespace AlvaDor.Schema.WinControls
 
         void ApplyResourceStrings()
         {
-            this.label1.Text = ResourceHelper.GetString("UserName");
-            this.label2.Text = ResourceHelper.GetString("Password");
+            this.lblUserName.Text = ResourceHelper.GetString("UserName");
+            this.lblPassword.Text = ResourceHelper.GetString("Password");
             this.label3.Text = ResourceHelper.GetString("Domain");
             this.btnCancel.Text = ResourceHelper.GetString("Cancel");
             this.btnOK.Text = ResourceHelper.GetString("OK");
@@ -65,8 +65,8 @@ namespace AlvaDor.Schema.WinControls
 
         private void InitializeComponent()
         {
-            this.label1 = new Label();
-            this.label2 = new Label();
+            this.lblUserName = new Label();
+            this.lblPassword = new Label();
             this.label3 = new Label();
             this.txtUserName = new TextBox();
             this.txtPassword = new TextBox();
@@ -75,19 +75,19 @@ namespace AlvaDor.Schema.WinControls
             this.btnCancel = new Button();
             this.SuspendLayout();
             // 
-            // label1
+            // lblUserName
             // 
-            this.label1.Location = new System.Drawing.Point(12, 15);
-            this.label1.Name = "label1";
-            this.label1.Size = new System.Drawing.Size(80, 13);
-            this.label1.Text = "User name";
+            this.lblUserName.Location = new System.Drawing.Point(12, 15);
+            this.lblUserName.Name = "lblUserName";
+            this.lblUserName.Size = new System.Drawing.Size(80, 13);
+            this.lblUserName.Text = "User name";
             // 
-            // label2
+            // lblPassword
             // 
-            this.label2.Location = new System.Drawing.Point(12, 41);
-            this.label2.Name = "label2";
-            this.label2.Size = new System.Drawing.Size(80, 13);
-            this.label2.Text = "Password";
+            this.lblPassword.Location = new System.Drawing.Point(12, 41);
+            this.lblPassword.Name = "lblPassword";
+            this.lblPassword.Size = new System.Drawing.Size(80, 13);
+            this.lblPassword.Text = "Password";
             // 
             // label3
             // 
@@ -146,8 +146,8 @@ namespace AlvaDor.Schema.WinControls
             this.AutoScaleMode = AutoScaleMode.Font;
             this.CancelButton = this.btnCancel;
             this.ClientSize = new System.Drawing.Size(290, 133);
-            this.Controls.Add(this.label1);
-            this.Controls.Add(this.label2);
+            this.Controls.Add(this.lblUserName);
+            this.Controls.Add(this.lblPassword);
             this.Controls.Add(this.label3);
             this.Controls.Add(this.txtUserName);
             this.Controls.Add(this.txtPassword);

@@ -89,8 +89,7 @@ namespace AlvaDor.Schema.WinControls
 
         public override bool ValidateControl()
         {
-            bool isValid = true;
-            isValid = ValidateRequirement();
+            bool isValid = ValidateRequirement();
             // The error is cleared only when the check passes. A failing check leaves the error
             // provider as it is here.
             if (isValid) errProvider.SetError(DataControl, string.Empty);
@@ -105,8 +104,8 @@ namespace AlvaDor.Schema.WinControls
             Panel panel = new Panel();
             bool defaultValidFlag = true;
 
-            _dtp.Anchor = (AnchorStyles)(AnchorStyles.Top | AnchorStyles.Left |
-                AnchorStyles.Right);
+            _dtp.Anchor = AnchorStyles.Top | AnchorStyles.Left |
+                AnchorStyles.Right;
             _dtp.Format = DateTimePickerFormat.Short;
             // The marker matches in any letter case. A null DefaultValue counts as no default.
             if (_col.DefaultValue != null && _col.DefaultValue.ToUpper() == "[TODAY]")

@@ -191,7 +191,7 @@ namespace AlvaDor.Schema.WinControls
             _site = site;
             _docClass = dc;
             _col = col;
-            bool isImagingSite = site.SiteSchemaType == SiteType.ImagingSite ? true : false;
+            bool isImagingSite = site.SiteSchemaType == SiteType.ImagingSite;
 
             InitializeComponent();
 
@@ -275,10 +275,10 @@ namespace AlvaDor.Schema.WinControls
                 return false;
             }
             //numerical range validation
-            string tester = Column.ColumnDataType == null ? string.Empty : Column.ColumnDataType.ToString();
+            string dataType = Column.ColumnDataType == null ? string.Empty : Column.ColumnDataType;
 
             // Only NUMBER and CURRENCY columns get a range check. The comparison ignores case.
-            if (tester.ToUpper() == "NUMBER" || tester.ToUpper() == "CURRENCY")
+            if (dataType.ToUpper() == "NUMBER" || dataType.ToUpper() == "CURRENCY")
             {
                 if (Value == string.Empty && Column.IsRequired == false)
                     return true;
@@ -289,21 +289,19 @@ namespace AlvaDor.Schema.WinControls
                 decimal max = new decimal(-1, -1, -1, false, 0);
                 if (Column.MaximumValue != Column.MinimumValue)
                 {
-                    
-                    double tester1 = Column.MinimumValue;
                     // The doubles are round-tripped through strings, exponent form included.
-                    min = decimal.Parse(tester1.ToString(), System.Globalization.NumberStyles.Float);
+                    min = decimal.Parse(Column.MinimumValue.ToString(), System.Globalization.NumberStyles.Float);
                     max = decimal.Parse(Column.MaximumValue.ToString(), System.Globalization.NumberStyles.Float);
                 }
 
                 string errorMsg = string.Format(ResourceHelper.GetString("RangeError"), min, max);
-                decimal test;
-                if (!decimal.TryParse(Value, out test))
+                decimal number;
+                if (!decimal.TryParse(Value, out number))
                 {
                     errProvider.SetError(DataControl, errorMsg);
                     return false;
                 }
-                if (test < min || test > max)
+                if (number < min || number > max)
                 {
                     errProvider.SetError(DataControl, errorMsg);
                     return false;
@@ -321,7 +319,7 @@ namespace AlvaDor.Schema.WinControls
 
                 // On success the entered text is rewritten in the fixed-point format, so
                 // validating also changes what the user sees.
-                DataControl.Text = test.ToString(formatString);
+                DataControl.Text = number.ToString(formatString);
             }
             return true;
         }

@@ -157,7 +157,7 @@ namespace AlvaDor.Schema.WinControls
                     {
                         if (returnValue == string.Empty)
                             returnValue = VALUEDELIM;
-                        returnValue +=  _tboxFillin.Text + ";#";
+                        returnValue += _tboxFillin.Text + VALUEDELIM;
 
                     }
                 }

@@ -71,10 +71,8 @@ namespace AlvaDor.Schema.WinControls
 
         public override bool ValidateControl()
         {
-            bool retVal = true;
-
             // Only the requirement check runs here. The error mark is cleared only when it passes.
-            retVal = ValidateRequirement();
+            bool retVal = ValidateRequirement();
             if (!retVal)
                 return retVal;
             if (retVal)

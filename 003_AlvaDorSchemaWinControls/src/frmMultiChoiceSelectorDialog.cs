@@ -13,8 +13,8 @@ namespace AlvaDor.Schema.WinControls
         private IContainer components;
         private ListBox liAvailable;
         private ListBox liSelected;
-        private Label label1;
-        private Label label2;
+        private Label lblAvailable;
+        private Label lblSelected;
         private Button btnCancel;
         private Button btnOK;
         private Button btnSelectSelected;
@@ -35,8 +35,8 @@ namespace AlvaDor.Schema.WinControls
 
         void ApplyResourceStrings()
         {
-            this.label1.Text = ResourceHelper.GetString("Available");
-            this.label2.Text = ResourceHelper.GetString("Selected");
+            this.lblAvailable.Text = ResourceHelper.GetString("Available");
+            this.lblSelected.Text = ResourceHelper.GetString("Selected");
             this.btnCancel.Text = ResourceHelper.GetString("Cancel");
             this.btnOK.Text = ResourceHelper.GetString("OK");
             this.Text = ResourceHelper.GetString("SelectLookupItems");
@@ -146,8 +146,8 @@ namespace AlvaDor.Schema.WinControls
         {
             this.liAvailable = new ListBox();
             this.liSelected = new ListBox();
-            this.label1 = new Label();
-            this.label2 = new Label();
+            this.lblAvailable = new Label();
+            this.lblSelected = new Label();
             this.btnCancel = new Button();
             this.btnOK = new Button();
             this.btnSelectSelected = new Button();
@@ -174,23 +174,23 @@ namespace AlvaDor.Schema.WinControls
             this.liSelected.Size = new System.Drawing.Size(221, 199);
             this.liSelected.TabIndex = 1;
             // 
-            // label1
+            // lblAvailable
             // 
-            this.label1.AutoSize = true;
-            this.label1.Location = new System.Drawing.Point(12, 9);
-            this.label1.Name = "label1";
-            this.label1.Size = new System.Drawing.Size(50, 13);
-            this.label1.TabIndex = 2;
-            this.label1.Text = "Available";
+            this.lblAvailable.AutoSize = true;
+            this.lblAvailable.Location = new System.Drawing.Point(12, 9);
+            this.lblAvailable.Name = "lblAvailable";
+            this.lblAvailable.Size = new System.Drawing.Size(50, 13);
+            this.lblAvailable.TabIndex = 2;
+            this.lblAvailable.Text = "Available";
             // 
-            // label2
+            // lblSelected
             // 
-            this.label2.AutoSize = true;
-            this.label2.Location = new System.Drawing.Point(273, 9);
-            this.label2.Name = "label2";
-            this.label2.Size = new System.Drawing.Size(49, 13);
-            this.label2.TabIndex = 3;
-            this.label2.Text = "Selected";
+            this.lblSelected.AutoSize = true;
+            this.lblSelected.Location = new System.Drawing.Point(273, 9);
+            this.lblSelected.Name = "lblSelected";
+            this.lblSelected.Size = new System.Drawing.Size(49, 13);
+            this.lblSelected.TabIndex = 3;
+            this.lblSelected.Text = "Selected";
             // 
             // btnCancel
             // 
@@ -266,8 +266,8 @@ namespace AlvaDor.Schema.WinControls
             this.Controls.Add(this.btnSelectSelected);
             this.Controls.Add(this.btnOK);
             this.Controls.Add(this.btnCancel);
-            this.Controls.Add(this.label2);
-            this.Controls.Add(this.label1);
+            this.Controls.Add(this.lblSelected);
+            this.Controls.Add(this.lblAvailable);
             this.Controls.Add(this.liSelected);
             this.Controls.Add(this.liAvailable);
             this.FormBorderStyle = FormBorderStyle.FixedDialog;
