@@ -378,7 +378,7 @@ Public Class klDocument : Implements IDisposable
         Dim pageNumText As String
         Dim sorted As SortedList
 
-        Dim keyed As Collection = Nothing
+        Dim pages As Collection = Nothing
 
         ' The cached list is always discarded; the result reflects only what is on disk now.
         mPages = New Collection
@@ -444,7 +444,7 @@ Public Class klDocument : Implements IDisposable
                 'go get the page numbers, look for missing pages, dups, etc...
 
                 sorted = New SortedList
-                keyed = New Collection
+                pages = New Collection
 
                 listingNum = 1
                 For Each PageName In pageList
@@ -484,7 +484,7 @@ Public Class klDocument : Implements IDisposable
 
                     End While
 
-                    keyed.Add(page, sortKey)
+                    pages.Add(page, sortKey)
                     sorted.Add(sortKey, page.FullName)
 
                     listingNum = listingNum + 1
@@ -496,15 +496,15 @@ Public Class klDocument : Implements IDisposable
                 mPages = New Collection
 
                 For Each sortKey In sorted.Keys
-                    page = CType(keyed(sortKey), klPage)
+                    page = CType(pages(sortKey), klPage)
                     mPages.Add(page, page.Name)
                 Next
 
-                keyed = mPages
+                pages = mPages
 
             End If
 
-            Return keyed
+            Return pages
 
         End If
 
